@@ -5,7 +5,6 @@ Imports System.Runtime.InteropServices
 Imports System.IO
 
 <ComClass(FRAMEWORK.ClassId, FRAMEWORK.InterfaceId, FRAMEWORK.EventsId)>
-<Guid(FRAMEWORK.ClassId)>
 <ProgId("TALVITO.FRAMEWORK")>
 Public Class FRAMEWORK
 
@@ -295,7 +294,6 @@ End Class
 ''' </summary>
 <ComClass(FRAMWORK.ClassId, FRAMWORK.InterfaceId, FRAMWORK.EventsId)>
 <ProgId("TALVITO.FRAMWORK")>
-<Guid(FRAMWORK.ClassId)>
 Public Class FRAMWORK
 
     Public Const ClassId As String = "799F82C7-124B-4F91-890E-9F804E14D32E"
