@@ -2,13 +2,6 @@ Imports System.Text
 
 Module ReadINIAndRegMod
     ''' <summary>
-    ''' Auto marshals strings as Unicode on current Windows, while the write call below is bound to
-    ''' the ANSI entry point.
-    ''' </summary>
-    Private Declare Auto Function GetPrivateProfileString Lib "kernel32.dll" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
-    Private Declare Function WritePrivateProfileString Lib "kernel32.dll" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-
-    ''' <summary>
     '''     Reads a value out of an ini file
     ''' </summary>
     ''' <returns>Value or "" if section or key is not existing</returns>
