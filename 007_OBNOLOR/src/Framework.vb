@@ -1794,7 +1794,7 @@ Public Class FRAMEWORK
 	Private Function RemoveNamespace(message As String) As String
 		' Namespace-Präfix entfernen
 		Dim namespacePattern As String = "http://[^\s]+:"
-		Return Text.RegularExpressions.Regex.Replace(message, namespacePattern, String.Empty)
+		Return Regex.Replace(message, namespacePattern, String.Empty)
 	End Function
 
 	Private Function FormatXmlString(xmlRaw As String) As String
@@ -2751,7 +2751,7 @@ Public Class FRAMEWORK
 	' === Hex zu OLE (Integer) für CustomColors ===
 	Private Function ConvertHexColorsToOle(colors() As String) As Integer()
 		Dim oleColors As New List(Of Integer)
-		For Each hex In colors
+		For Each hex As String In colors
 			Try
 				Dim clr As System.Drawing.Color = System.Drawing.ColorTranslator.FromHtml(hex)
 				oleColors.Add(System.Drawing.ColorTranslator.ToOle(clr))

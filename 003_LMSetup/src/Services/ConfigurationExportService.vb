@@ -209,7 +209,7 @@ Namespace Services
             Dim normalizedKey As String = Regex.Replace(key.Substring(key.LastIndexOf("."c) + 1), "[^a-z0-9]", String.Empty, RegexOptions.IgnoreCase).ToLowerInvariant()
 
             Select Case normalizedKey
-                Case "apikey", "apikeyenvironment", "aspikikey", "aspikikeyprotectedvalue", "password", "passwd", "pwd",
+                Case "apikey", "apikeyenvironment", "weldenorkikey", "weldenorkikeyprotectedvalue", "password", "passwd", "pwd",
                      "authorization", "proxyauthorization", "xapikey", "xgoogapikey", "ocpapimsubscriptionkey", "subscriptionkey",
                      "token", "accesstoken", "refreshtoken", "idtoken", "bearertoken", "apitoken", "authtoken", "xauthtoken",
                      "secret", "clientsecret", "apisecret", "accesskey", "accesskeyid", "secretaccesskey", "privatekey",

@@ -97,7 +97,9 @@ Namespace Services
             ' An existing file is validated but never recreated, so a load error propagates
             ' instead of being replaced by a fresh file.
             If ConfigurationFileExists() Then
-                EnsureCommonConfiguration()
+                ' Catalog profiles missing from the file are imported at start, disabled.
+                Dim configuration = Load(_configurationPath)
+                If ImportMissingCatalogModels(configuration, LoadAvailableModelCatalog()) > 0 Then Save(configuration, _configurationPath)
                 Return True
             End If
 

@@ -247,10 +247,10 @@ Public NotInheritable Class DictationCacheStore
         If String.IsNullOrWhiteSpace(value) Then
             Throw New ArgumentException(label & " fehlt.")
         End If
-        Dim candidate As String = value.Replace("/", "\")
+        Dim candidate As String = value.Replace("/"c, Path.DirectorySeparatorChar)
         If candidate.StartsWith("\\?\", StringComparison.Ordinal) OrElse
            candidate.StartsWith("\\.\", StringComparison.Ordinal) OrElse
-           Not Regex.IsMatch(candidate, "\A(?:[A-Za-z]:\\|\\\\[^\\]+\\[^\\]+(?:\\|$))", RegexOptions.CultureInvariant) Then
+           Not (Regex.IsMatch(candidate, "\A(?:[A-Za-z]:\\|\\\\[^\\]+\\[^\\]+(?:\\|$))", RegexOptions.CultureInvariant) OrElse Path.DirectorySeparatorChar = "/"c AndAlso candidate.StartsWith("/", StringComparison.Ordinal)) Then
             Throw New ArgumentException(label & " muss ein absoluter Laufwerks- oder UNC-Pfad sein.")
         End If
         Dim fullPath As String = Path.GetFullPath(candidate)

@@ -281,14 +281,14 @@ Public NotInheritable Class IxdelixScriptRunner
     End Function
 
     Private Shared Function NormalizeAbsolutePath(value As String, label As String) As String
-        Dim normalized As String = If(value, String.Empty).Trim.Trim(""""c).Replace("/", "\")
+        Dim normalized As String = If(value, String.Empty).Trim.Trim(""""c).Replace("/"c, Path.DirectorySeparatorChar)
         If normalized.Length = 0 Then
             Throw New InvalidOperationException(label & " ist für das IXDELIX-Script nicht gesetzt.")
         End If
 
         If normalized.StartsWith("\\?\", StringComparison.Ordinal) OrElse
            normalized.StartsWith("\\.\", StringComparison.Ordinal) OrElse
-           Not Text.RegularExpressions.Regex.IsMatch(normalized, "\A(?:[A-Za-z]:\\|\\\\[^\\]+\\[^\\]+(?:\\|$))", Text.RegularExpressions.RegexOptions.CultureInvariant) Then
+           Not (Text.RegularExpressions.Regex.IsMatch(normalized, "\A(?:[A-Za-z]:\\|\\\\[^\\]+\\[^\\]+(?:\\|$))", Text.RegularExpressions.RegexOptions.CultureInvariant) OrElse Path.DirectorySeparatorChar = "/"c AndAlso normalized.StartsWith("/", StringComparison.Ordinal)) Then
             Throw New InvalidDataException(label & " muss ein absoluter Laufwerks- oder UNC-Pfad sein.")
         End If
 

@@ -51,11 +51,11 @@ Public NotInheritable Class TranscriptRuleEngine
     Public Function ResolveVariables(value As String) As String
         If String.IsNullOrEmpty(value) OrElse Not AppPathPattern.IsMatch(value) Then Return If(value, String.Empty)
 
-        Dim mcPath = _mcPath.Trim().Trim(ControlChars.Quote).Replace("/"c, "\"c)
+        Dim mcPath = _mcPath.Trim().Trim(ControlChars.Quote).Replace("/"c, Path.DirectorySeparatorChar)
         If String.IsNullOrWhiteSpace(mcPath) Then
             Throw New InvalidOperationException("Der Platzhalter {APPPATH} benötigt einen gesetzten MCPATH (IXDELIX-Verzeichnis).")
         End If
-        If mcPath.StartsWith("\\?\", StringComparison.Ordinal) OrElse mcPath.StartsWith("\\.\", StringComparison.Ordinal) OrElse Not Regex.IsMatch(mcPath, "\A(?:[A-Za-z]:\\|\\\\[^\\]+\\[^\\]+(?:\\|$))", RegexOptions.CultureInvariant) Then
+        If mcPath.StartsWith("\\?\", StringComparison.Ordinal) OrElse mcPath.StartsWith("\\.\", StringComparison.Ordinal) OrElse Not (Regex.IsMatch(mcPath, "\A(?:[A-Za-z]:\\|\\\\[^\\]+\\[^\\]+(?:\\|$))", RegexOptions.CultureInvariant) OrElse Path.DirectorySeparatorChar = "/"c AndAlso mcPath.StartsWith("/", StringComparison.Ordinal)) Then
             Throw New InvalidDataException("MCPATH muss für {APPPATH} ein absoluter Laufwerks- oder UNC-Pfad sein.")
         End If
         mcPath = Path.GetFullPath(mcPath)
@@ -202,9 +202,9 @@ Public NotInheritable Class TranscriptRuleEngine
             scriptPath = scriptPath.Substring(1, scriptPath.Length - 2)
         End If
         If String.IsNullOrWhiteSpace(scriptPath) Then Throw New InvalidDataException("Beim erkannten Sprachbefehl fehlt das auszuführende Script.")
-        scriptPath = scriptPath.Replace("/"c, "\"c)
+        scriptPath = scriptPath.Replace("/"c, Path.DirectorySeparatorChar)
         If Not Path.IsPathRooted(scriptPath) AndAlso scriptPath.IndexOf(":"c) < 0 Then scriptPath = Path.Combine(ResolveVariables("{APPPATH}\CONFIG\SCRIPTS"), scriptPath)
-        If scriptPath.StartsWith("\\?\", StringComparison.Ordinal) OrElse scriptPath.StartsWith("\\.\", StringComparison.Ordinal) OrElse Not Regex.IsMatch(scriptPath, "\A(?:[A-Za-z]:\\|\\\\[^\\]+\\[^\\]+(?:\\|$))", RegexOptions.CultureInvariant) OrElse scriptPath.IndexOf(":"c, If(scriptPath.Length > 1 AndAlso scriptPath(1) = ":"c, 2, 0)) >= 0 Then Throw New InvalidDataException("Das Script muss einen absoluten Laufwerks- oder UNC-Dateipfad verwenden.")
+        If scriptPath.StartsWith("\\?\", StringComparison.Ordinal) OrElse scriptPath.StartsWith("\\.\", StringComparison.Ordinal) OrElse Not (Regex.IsMatch(scriptPath, "\A(?:[A-Za-z]:\\|\\\\[^\\]+\\[^\\]+(?:\\|$))", RegexOptions.CultureInvariant) OrElse Path.DirectorySeparatorChar = "/"c AndAlso scriptPath.StartsWith("/", StringComparison.Ordinal)) OrElse scriptPath.IndexOf(":"c, If(scriptPath.Length > 1 AndAlso scriptPath(1) = ":"c, 2, 0)) >= 0 Then Throw New InvalidDataException("Das Script muss einen absoluten Laufwerks- oder UNC-Dateipfad verwenden.")
 
         Dim fileName = Path.GetFileName(scriptPath)
         Dim normalizedPath = Path.GetFullPath(scriptPath)

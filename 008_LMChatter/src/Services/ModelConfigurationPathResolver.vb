@@ -111,6 +111,7 @@ Namespace Services
 
         Private Shared Function IsAbsolutePath(value As String) As Boolean
             Return value.StartsWith("\\", StringComparison.Ordinal) OrElse
+                   (Path.DirectorySeparatorChar = "/"c AndAlso value.StartsWith("/", StringComparison.Ordinal)) OrElse
                    (value.Length >= 3 AndAlso Char.IsLetter(value(0)) AndAlso value(1) = ":"c AndAlso
                     (value(2) = "\"c OrElse value(2) = "/"c))
         End Function

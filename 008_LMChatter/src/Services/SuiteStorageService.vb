@@ -21,6 +21,10 @@ Namespace Services
                 "LM-SUITE")
         End Function
 
+        Public Shared Sub EnsureDirectory()
+            Directory.CreateDirectory(GetDirectoryPath())
+        End Sub
+
         Public Shared Function GetModelConfigurationPath() As String
             Return ModelConfigurationPathResolver.GetConfigurationPath()
         End Function
