@@ -1,12 +1,12 @@
 Imports System.Runtime.InteropServices
 
 Module DLGModule
-    <DllImport("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
     Public Function SendMessage(hWnd As IntPtr, Msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
+        Return User32.SendMessage(hWnd, Msg, wParam, lParam)
     End Function
 
-    <DllImport("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
     Public Function ReleaseCapture() As Boolean
+        Return User32.ReleaseCapture()
     End Function
 
     Public Const WM_NCLBUTTONDOWN As Integer = &HA1

@@ -28,9 +28,6 @@ Public Class FRAMEWORK
     Dim PFRM As New DLGProcessFRM
     Private ErgebnissSTR As String
 
-    ' API-Deklaration für das Speichern von INI-Dateien
-    Private Declare Ansi Function WritePrivateProfileString Lib "kernel32.dll" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-
     ' GUIDs für COM-Komponenten, Änderungen zur Bestätigung eigener Schnittstellen verwenden
     Public Const ClassId As String = "3afc420b-7ed3-43dd-96d6-66943416ca1f"
     Public Const InterfaceId As String = "8b842621-038e-4d03-9b4e-2cbcb7041ae5"

@@ -2,7 +2,8 @@
 ' ScriptHost.exe [/INIT=path] [/SET:NAME=value ...] PROGID COMMAND [param ...] [-- COMMAND [param ...] ...]
 ' Creates the plug-in by its ProgId, hands in the variable object, sets the init path, calls
 ' ExecuteClass for each command (one run keeps its variables) and prints the result, LASTERROR
-' where the plug-in has it, and every variable that was set.
+' where the plug-in has it, and every variable that was set. A command written ".Name" calls the
+' plug-in's public method Name with the parameters instead, as a script calls a COM method.
 Module ScriptHost
 
     Function Main(ByVal args As String()) As Integer
@@ -42,7 +43,12 @@ Module ScriptHost
 
             Dim paramList As String() = parameters.ToArray()
             Dim varObj As Object = variables
-            Dim result As Object = plugin.ExecuteClass(command, paramList, varObj)
+            Dim result As Object
+            If command.StartsWith(".") Then
+                result = CallByName(plugin, command.Substring(1), CallType.Method, parameters.Cast(Of Object)().ToArray())
+            Else
+                result = plugin.ExecuteClass(command, paramList, varObj)
+            End If
             Console.WriteLine(command & " RESULT=" & CStr(result))
             Try
                 Console.WriteLine(command & " LASTERROR=" & CStr(plugin.LASTERROR))
