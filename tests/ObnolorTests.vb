@@ -45,8 +45,15 @@ Public Class ObnolorTests
     ''' <summary>Clicks the button with this text in the next dialog that opens on this thread (typing into its text box first).</summary>
     Private Sub AnswerWith(ByVal buttonText As String, Optional ByVal typed As String = Nothing)
         Dim timer As New System.Windows.Forms.Timer With {.Interval = 300}
+        Dim ticks As Integer = 0
         AddHandler timer.Tick,
             Sub()
+                ticks += 1
+                If ticks > 30 Then ' no such button: close the dialog so the run can't hang
+                    timer.Stop()
+                    For Each form As Form In Application.OpenForms.Cast(Of Form)().ToList() : form.Close() : Next
+                    Return
+                End If
                 For Each form As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) Not f.InvokeRequired).ToList()
                     Dim controls As New List(Of Control)
                     Dim pending As New Queue(Of Control)({form})
