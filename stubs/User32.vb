@@ -85,11 +85,21 @@ Friend Module User32
         Return 0
     End Function
 
-    Private _clipboardSequence As UInteger
+    Private _clipboardSequence As UInteger = 1UI
+    Private _clipboardText As String
 
-    ''' <summary>Windows counts every clipboard change; with no clipboard owner here, each call counts one.</summary>
+    ''' <summary>Like Windows, a number that changes when the clipboard changes: here, when its text differs
+    ''' from the text seen at the call before (read on the caller's thread, which must be STA, as for Windows
+    ''' Forms clipboard access; elsewhere the number stays).</summary>
     Friend Function GetClipboardSequenceNumber() As UInteger
-        _clipboardSequence += 1UI
+        Dim text As String
+        Try
+            text = System.Windows.Forms.Clipboard.GetText()
+        Catch
+            Return _clipboardSequence
+        End Try
+        If _clipboardText IsNot Nothing AndAlso Not String.Equals(text, _clipboardText, StringComparison.Ordinal) Then _clipboardSequence += 1UI
+        _clipboardText = text
         Return _clipboardSequence
     End Function
 

@@ -177,10 +177,6 @@ Module KeyboardSim
         Return releaseInputs.ToArray()
     End Function
 
-    <DllImport("user32.dll", EntryPoint:="SendInput", SetLastError:=True)>
-    Private Function SendInput(inputCount As UInteger, <MarshalAs(UnmanagedType.LPArray)> inputs() As INPUT, inputSize As Integer) As UInteger
-    End Function
-
     ''' <summary>
     ''' Field order and types mirror the Win32 INPUT structure. UIntPtr makes the size differ
     ''' between 32-bit and 64-bit processes.
@@ -425,14 +421,6 @@ Module KeyboardSim
             End If
         Next
     End Sub
-
-    <DllImport("user32.dll", EntryPoint:="GetClipboardSequenceNumber")>
-    Private Function GetClipboardSequenceNumber() As UInteger
-    End Function
-
-    <DllImport("user32.dll", EntryPoint:="GetAsyncKeyState")>
-    Private Function GetAsyncKeyState(virtualKey As Integer) As Short
-    End Function
 
     ' Baut die Eingaben aller Hotkeys einer Tastenfolge in einer
     ' gemeinsamen INPUT-Liste zusammen.

@@ -21,13 +21,6 @@ Public Class TranscriptMain
     Const VK_F12 As UInt32 = &H7B      ' F12-Taste
     Const VK_PLAY As UInt32 = &HB3     ' Play-Taste
 
-    <Runtime.InteropServices.DllImport("user32.dll", SetLastError:=True)>
-    Private Shared Function RegisterHotKey(hWnd As IntPtr, id As Integer, fsModifiers As UInteger, vk As UInteger) As Boolean
-    End Function
-
-    <Runtime.InteropServices.DllImport("user32.dll", SetLastError:=True)>
-    Private Shared Function UnregisterHotKey(hWnd As IntPtr, id As Integer) As Boolean
-    End Function
     Const VK_INSERT As UInt32 = &H2D ' Die virtuelle Tastencode für Einfügen ist 0x2D in HEX
 
     Private Const HOTKEY_ID_TOGGLE As Integer = 3
@@ -44,8 +37,6 @@ Public Class TranscriptMain
     Private _recordingFailure As Exception
     Private ReadOnly _audioWriteSync As New Object()
 
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32.dll" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
-    Private Declare Function WritePrivateProfileString Lib "kernel32.dll" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
     Private TranslateWave As Boolean
     Private TranslateLANG1 As String
     Private TranslateLANG2 As String
@@ -1079,13 +1070,13 @@ Public Class TranscriptMain
                     If ISPlayerInit = True Then
                         currentStage = TranscriptProcessingStage.ConfirmationSound
                         player.Play()
-                        currentStage = TranscriptProcessingStage.Completion
-                        progressWindow.Dispose()
-                        SaveRecordingState(
-                            recordedEntry, "Aktion verarbeitet",
-                            messages:=messages)
-                        Return
                     End If
+                    currentStage = TranscriptProcessingStage.Completion
+                    progressWindow.Dispose()
+                    SaveRecordingState(
+                        recordedEntry, "Aktion verarbeitet",
+                        messages:=messages)
+                    Return
                 End If
 
                 ' Übersetzung des Textes

@@ -61,6 +61,7 @@ Partial Class MINIMSG
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
         Me.Margin = New System.Windows.Forms.Padding(2)
         Me.Name = "MINIMSG"
+        Me.ShowInTaskbar = False
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "MINIMSG"
         CType(Me.PictureBox1, System.ComponentModel.ISupportInitialize).EndInit()
