@@ -27,6 +27,7 @@ Partial Class AIBarFrm
         ClientSize = New Size(356, 56)
         FormBorderStyle = FormBorderStyle.None
         Name = "AIBARFRM"
+        ShowInTaskbar = False
         Text = "AI-BAR"
         TopMost = True
         ResumeLayout(False)

@@ -4,10 +4,6 @@ Imports System.Drawing.Drawing2D
 Imports System.Runtime.InteropServices
 
 Partial Public Class AIBarFrm
-    <DllImport("user32.dll")>
-    Private Shared Function GetAsyncKeyState(ByVal virtualKey As Integer) As Short
-    End Function
-
     Private Const WS_EX_NOACTIVATE As Integer = &H8000000
     Private Const WM_MOUSEACTIVATE As Integer = &H21
     Private Const MA_NOACTIVATE As Integer = 3
@@ -201,7 +197,10 @@ Partial Public Class AIBarFrm
         Task.Run(Sub()
                      Try
                          Using parent = Process.GetProcessById(parentId)
-                             parent.WaitForExit()
+                             ' Polled: under Mono WaitForExit returns at once for a process that is not our child.
+                             Do Until parent.HasExited
+                                 Thread.Sleep(500)
+                             Loop
                          End Using
                      Catch
                      End Try
@@ -1344,6 +1343,8 @@ Partial Public Class AIBarFrm
             menu.Dispose()
             Return Nothing
         End If
+        ' Under Mono the anchor still holds the capture of the right click, which would take the menu's first click.
+        anker.Capture = False
         menu.Show(anker, position)
         ' Keeps the call modal. DoEvents pumps messages until Closed fires, and Sleep(10) keeps
         ' the loop from spinning at full load. A disposed anchor also ends it.

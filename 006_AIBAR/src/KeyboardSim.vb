@@ -58,10 +58,6 @@ Friend Module KeyboardSim
     Public Const VK_Y As Byte = &H59
     Public Const VK_Z As Byte = &H5A
 
-    <DllImport("user32.dll", SetLastError:=True, CharSet:=CharSet.Ansi, ExactSpelling:=True)>
-    Private Sub keybd_event(bVk As Byte, bScan As Byte, dwFlags As Integer, dwExtraInfo As IntPtr)
-    End Sub
-
     ''' <summary>
     ''' Drückt die Modifier (optional) und die Taste und lässt die Modifier in umgekehrter Reihenfolge wieder los.
     ''' </summary>

@@ -8,14 +8,6 @@ Imports Microsoft.VisualBasic.Devices
 Module ReadINIAndRegMod
 
 
-    ''' <summary>
-    ''' Auto binds the Unicode variant on current Windows. The write function below is bound to the
-    ''' ANSI variant by name.
-    ''' </summary>
-    Private Declare Auto Function GetPrivateProfileString Lib "kernel32.dll" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
-
-    Private Declare Function WritePrivateProfileString Lib "kernel32.dll" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-
     Public Function ReadIni(ByVal iniFilePath As String, ByVal section As String, ByVal key As String, Optional ByVal StdValue As String = "") As String
         ' Values longer than the 6000-character buffer come back truncated.
         Try

@@ -7,46 +7,6 @@ Public Class SendMessageToApp
     Const CUSTOM_MESSAGE = WM_USER + 1
     Private Delegate Function EnumWindowsCallback(hWnd As IntPtr, lParam As IntPtr) As Boolean
 
-    <DllImport("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
-    Public Shared Function FindWindow(
-        ByVal lpClassName As String,
-        ByVal lpWindowName As String) _
-        As IntPtr
-    End Function
-
-    <DllImport("user32.dll", CharSet:=CharSet.Auto)>
-    Public Shared Function SendMessage(
-        ByVal hWnd As IntPtr,
-        ByVal Msg As UInt32,
-        ByVal wParam As IntPtr,
-        ByVal lParam As IntPtr) _
-        As IntPtr
-    End Function
-
-    <DllImport("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
-    Private Shared Function PostMessage(
-        ByVal hWnd As IntPtr,
-        ByVal Msg As UInt32,
-        ByVal wParam As IntPtr,
-        ByVal lParam As IntPtr) _
-        As Boolean
-    End Function
-
-    <DllImport("user32.dll", SetLastError:=True)>
-    Private Shared Function GetWindowThreadProcessId(
-        ByVal hWnd As IntPtr,
-        ByRef processId As UInt32) _
-        As UInt32
-    End Function
-
-    <DllImport("user32.dll", SetLastError:=True)>
-    Private Shared Function EnumWindows(
-        ByVal callback As EnumWindowsCallback,
-        ByVal lParam As IntPtr) _
-        As Boolean
-    End Function
-
-
     ''' <summary>
     ''' Sends synchronously to the first top-level window whose title matches exactly. A null class
     ''' name matches any window class. If no window has that title, nothing is sent.

@@ -95,15 +95,16 @@ Friend NotInheritable Class TranscriptCommandsHelpFile
     End Function
 
     Private Shared Function RequireAbsolutePath(value As String, label As String) As String
-        ' Surrounding whitespace and quotes are stripped, and forward slashes become backslashes,
-        ' before the checks run.
-        Dim cleaned As String = (If(value, String.Empty)).Trim().Trim(""""c).Replace("/", "\")
+        ' Surrounding whitespace and quotes are stripped, and forward slashes become the platform's
+        ' separator (backslashes on Windows), before the checks run.
+        Dim cleaned As String = (If(value, String.Empty)).Trim().Trim(""""c).Replace("/"c, Path.DirectorySeparatorChar)
         ' This rejects \\?\ and \\.\ prefixes, anything that is not drive-rooted or
-        ' \\server\share, and any colon after the drive letter, e.g. "C:\a.txt:s".
+        ' \\server\share (or rooted at / where that is the separator), and any colon after the
+        ' drive letter, e.g. "C:\a.txt:s".
         If cleaned.StartsWith("\\?\", StringComparison.Ordinal) OrElse
            cleaned.StartsWith("\\.\", StringComparison.Ordinal) OrElse
-           Not Regex.IsMatch(cleaned, "\A(?:[A-Za-z]:\\|\\\\[^\\]+\\[^\\]+(?:\\|$))",
-                             RegexOptions.CultureInvariant) OrElse
+           Not (Regex.IsMatch(cleaned, "\A(?:[A-Za-z]:\\|\\\\[^\\]+\\[^\\]+(?:\\|$))",
+                             RegexOptions.CultureInvariant) OrElse Path.DirectorySeparatorChar = "/"c AndAlso cleaned.StartsWith("/", StringComparison.Ordinal)) OrElse
            cleaned.IndexOf(":"c, If(cleaned.Length > 1 AndAlso cleaned(1) = ":"c, 2, 0)) >= 0 Then
             Throw New ArgumentException(label & " muss ein absoluter Laufwerks- oder UNC-Pfad sein.")
         End If

@@ -79,10 +79,10 @@ Friend NotInheritable Class TranscriptCommandsHelpRenderer
     ''' </summary>
     Private Shared Function IsCommandAction(action As TranscriptRuleAction) As Boolean
         Select Case action
-            Case TranscriptRuleAction.DoNothing,
-                 TranscriptRuleAction.RunKeyboardScript,
+            Case TranscriptRuleAction.StartProgram,
+                 TranscriptRuleAction.SendKeySequence,
                  TranscriptRuleAction.RunTextBlockScript,
-                 TranscriptRuleAction.RunCSharpScript
+                 TranscriptRuleAction.RunScript
                 Return True
             Case Else
                 Return False
