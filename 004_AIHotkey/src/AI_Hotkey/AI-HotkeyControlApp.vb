@@ -185,7 +185,7 @@ Public NotInheritable Class MCAIQueueRequest
         Dim root As String = Path.GetPathRoot(modelPath)
         Dim hasDriveRoot As Boolean = root.Length = 3 AndAlso root(1) = ":"c AndAlso (root(2) = Path.DirectorySeparatorChar OrElse root(2) = Path.AltDirectorySeparatorChar)
         Dim hasUncRoot As Boolean = root.StartsWith("\\", StringComparison.Ordinal) AndAlso root.Trim("\"c).Split("\"c).Length >= 2
-        If Not hasDriveRoot AndAlso Not hasUncRoot Then Throw New InvalidDataException("Für MCAI ist ein absoluter LMASPI-Pfad erforderlich.")
+        If Not hasDriveRoot AndAlso Not hasUncRoot AndAlso Not (Path.DirectorySeparatorChar = "/"c AndAlso root = "/") Then Throw New InvalidDataException("Für MCAI ist ein absoluter LMASPI-Pfad erforderlich.")
         Return System.IO.Path.GetFullPath(modelPath)
     End Function
 
@@ -280,22 +280,6 @@ Friend NotInheritable Class TranscriptPromptLauncher
     Private Const TranscriptMessage As Integer = &H401
     Private Const PromptRecording As Integer = 2000
     Private Delegate Function EnumWindowsCallback(window As IntPtr, state As IntPtr) As Boolean
-
-    <DllImport("user32.dll", SetLastError:=True)>
-    Private Shared Function EnumWindows(callback As EnumWindowsCallback, state As IntPtr) As Boolean
-    End Function
-
-    <DllImport("user32.dll", SetLastError:=True)>
-    Private Shared Function GetWindowThreadProcessId(window As IntPtr, ByRef processId As UInteger) As UInteger
-    End Function
-
-    <DllImport("user32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Private Shared Function GetWindowText(window As IntPtr, text As StringBuilder, maximum As Integer) As Integer
-    End Function
-
-    <DllImport("user32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Private Shared Function PostMessage(window As IntPtr, message As Integer, wParam As IntPtr, lParam As IntPtr) As Boolean
-    End Function
 
     Private Sub New()
     End Sub

@@ -165,8 +165,6 @@ Module AIHotkeyMod
 
     End Sub
 
-    Public Declare Ansi Function WNetGetConnection Lib "mpr.dll" Alias "WNetGetConnectionA" (ByVal localName As String, ByVal remoteName As StringBuilder, ByRef length As Integer) As Integer
-
     Public Function GetNetPfad(ByVal Drive As String) As String
         Dim RemoteNamsBuffer As New System.Text.StringBuilder(255)
         Try
@@ -191,7 +189,7 @@ Module AIHotkeyMod
                         AbsPfad = PN & AbsPfad.Substring(2)
                     End If
                 End If
-                My.Computer.Registry.SetValue("HKEY_CURRENT_USER\SOFTWARE\Microsoft\Windows\CurrentVersion\Run", "AI-Hotkey", "") '(Cancel falls Änderungen abgebrochen werden)
+                My.Computer.Registry.SetValue("HKEY_CURRENT_USER\SOFTWARE\Microsoft\Windows\CurrentVersion\Run", "AI-Hotkey", Chr(34) & AbsPfad & Chr(34))
 
 
                 Dim StartInfo As New ProcessStartInfo()

@@ -42,46 +42,6 @@ Public Class MainFrm
     Private player As System.Media.SoundPlayer
     Private IS_Player_Available As Boolean
 
-    ' Functions for Active Window identification
-    <DllImport("user32.dll", EntryPoint:="GetForegroundWindow", SetLastError:=True)>
-    Private Shared Function GetForegroundWindow() As IntPtr
-    End Function
-
-    <DllImport("user32.dll", EntryPoint:="GetFocus", SetLastError:=True)>
-    Private Shared Function GetFocus() As IntPtr
-    End Function
-
-    <DllImport("user32.dll", EntryPoint:="GetCaretPos", SetLastError:=True)>
-    Private Shared Function GetCaretPos(ByRef lpPoint As Point) As Boolean
-    End Function
-
-    <DllImport("user32.dll", CharSet:=CharSet.Auto)>
-    Private Shared Function SendMessage(hWnd As IntPtr, Msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
-    End Function
-
-    <DllImport("user32.dll", CharSet:=CharSet.Auto)>
-    Private Shared Function SendMessage(hWnd As IntPtr, Msg As Integer, wParam As IntPtr, lParam As System.Text.StringBuilder) As IntPtr
-    End Function
-
-
-    ' Hotkey function
-    <DllImport("user32.dll", EntryPoint:="RegisterHotKey")>
-    Public Shared Function RegisterHotKey(ByVal hwnd As IntPtr,
-                                          ByVal id As Integer,
-                                          ByVal fsModifiers As Integer,
-                                          ByVal vk As Integer) As Boolean
-    End Function
-
-    ' Hotkeys ausschalten
-    <DllImport("user32.dll", EntryPoint:="UnregisterHotKey")>
-    Public Shared Function UnregisterHotKey(ByVal hwnd As IntPtr,
-                                            ByVal id As Integer) As Boolean
-    End Function
-
-    <DllImport("user32.dll", EntryPoint:="RegisterWindowMessage", CharSet:=CharSet.Auto)>
-    Private Shared Function RegisterWindowMessage(ByVal message As String) As UInteger
-    End Function
-
     Private Shared ReadOnly TaskbarCreatedMessage As UInteger = RegisterWindowMessage("TaskbarCreated")
 
     Private Const StartupLogFileName As String = "AI-HOTKEY-STARTUP.log"
@@ -743,6 +703,10 @@ Public Class MainFrm
         Catch ex As Exception
 
         End Try
+    End Sub
+
+    Private Sub SchließenToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SchließenToolStripMenuItem.Click
+        Me.Close()
     End Sub
 
     Private Sub Button1_Click_1(sender As Object, e As EventArgs) Handles Button1.Click

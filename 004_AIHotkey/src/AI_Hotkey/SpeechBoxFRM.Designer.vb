@@ -106,6 +106,7 @@ Partial Class SpeechBoxFRM
         Me.Controls.Add(Me.RTF1)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
         Me.Name = "SpeechBoxFRM"
+        Me.ShowInTaskbar = False
         Me.Text = "SpeechBoxFRM"
         Me.ResumeLayout(False)
 

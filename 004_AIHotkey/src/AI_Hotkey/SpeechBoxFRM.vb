@@ -27,6 +27,15 @@ Public Class SpeechBoxFRM
         End Try
     End Sub
 
+    Private Sub Button2_MouseUp(sender As Object, e As MouseEventArgs) Handles Button2.MouseUp
+        If e.Button = MouseButtons.Right Then ClientSize = New Size(777, 338)
+        CenterToScreen()
+    End Sub
+
+    Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
+        If RTF1.Text <> "" Then Clipboard.SetText(RTF1.Text)
+    End Sub
+
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         MyBase.OnPaint(e)
 

@@ -36,12 +36,6 @@ Public Class SpeechRuleCaptureForm
     Private _createStore As Func(Of String, DictationCacheStore) = Function(path) New DictationCacheStore(path, Nothing)
     Private _transcribe As Func(Of LMModelDefinition, String, Threading.CancellationToken, Task(Of String)) = AddressOf TranscribeAsync
 
-    <DllImport("user32.dll", SetLastError:=True)> Private Shared Function RegisterHotKey(window As IntPtr, id As Integer, modifiers As UInteger, key As UInteger) As Boolean
-    End Function
-
-    <DllImport("user32.dll", SetLastError:=True)> Private Shared Function UnregisterHotKey(window As IntPtr, id As Integer) As Boolean
-    End Function
-
     Public Sub New()
         InitializeComponent()
     End Sub
