@@ -20,27 +20,6 @@ Friend Class TranscriptTestForm
     End Sub
 End Class
 
-''' <summary>Runs the awaits' continuations on the test thread while Pump waits.</summary>
-Friend NotInheritable Class TranscriptUiContext
-    Inherits SynchronizationContext
-    Private ReadOnly _posted As New Concurrent.ConcurrentQueue(Of Action)
-
-    Public Overrides Sub Post(callback As SendOrPostCallback, state As Object)
-        _posted.Enqueue(Sub() callback(state))
-    End Sub
-
-    Public Overrides Function CreateCopy() As SynchronizationContext
-        Return Me
-    End Function
-
-    Public Sub Drain()
-        Dim work As Action = Nothing
-        Do While _posted.TryDequeue(work)
-            work()
-        Loop
-    End Sub
-End Class
-
 ''' <summary>An IXDELIX-style tree (MC\CONFIG\…) with INIs, rules and replacement file, the model server, and the start.</summary>
 Friend NotInheritable Class TranscriptFixture
     Implements IDisposable
@@ -52,7 +31,7 @@ Friend NotInheritable Class TranscriptFixture
     Public ReadOnly Messages As New List(Of String)
     Private ReadOnly _config As String = Path.Combine(Root, "MC", "CONFIG")
     Private ReadOnly _userIni As String = Path.Combine(_config, "USER", "AI_tester.INI")
-    Private ReadOnly _context As New TranscriptUiContext()
+    Private ReadOnly _context As New AIHotkeyUiContext()
     Private ReadOnly _arguments As String() = Environment.GetCommandLineArgs()
     Private ReadOnly _dataHome As String = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
     Private WithEvents _dialogTimer As New System.Windows.Forms.Timer With {.Interval = 50}

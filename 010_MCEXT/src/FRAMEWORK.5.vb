@@ -489,7 +489,7 @@ Partial Public Class FRAMEWORK
         }
         dialog.Controls.Add(panel)
 
-        For Each hex In colorHexList
+        For Each hex As String In colorHexList
             Dim panelColor As New Panel() With {
                 .Width = 28,
                 .Height = 28,
@@ -533,7 +533,7 @@ Partial Public Class FRAMEWORK
 
         ' Entries that FromHtml rejects are dropped, so the result can be shorter than the
         ' input and its indexes need not match.
-        For Each hex In colors
+        For Each hex As String In colors
             Try
                 Dim clr As Color = ColorTranslator.FromHtml(hex)
                 oleColors.Add(ColorTranslator.ToOle(clr))
@@ -646,7 +646,7 @@ Partial Public Class FRAMEWORK
                                             ' ESC soll NUR Dropdown schließen, Formular bleibt offen
                                             If isDropdownOpen AndAlso Not selectionCompleted Then
                                                 e.Handled = True
-                                                dateTimePickerDatum.DroppedDown = False
+                                                SendMessage(dateTimePickerDatum.Handle, &H100D, 0, 0) ' DTM_CLOSEMONTHCAL schließt den Kalender
                                                 isDropdownOpen = False
                                             Else
                                                 ' Wenn kein Dropdown offen oder bereits ein Datum gewählt wurde oder man will 

@@ -46,7 +46,7 @@ Partial Public Class FRAMEWORK
                 ' Mouse capture is released first so the message below can start a window drag.
                 ' This is the only way to move the borderless form.
                 ReleaseCapture()
-                SendMessage(pForm.Handle, HTCAPTION, 0, 0)
+                SendMessage(pForm.Handle, WM_NCLBUTTONDOWN, HTCAPTION, 0)
             End If
         End Sub)
         AddHandler pForm.MouseDown, dragHandler
@@ -142,7 +142,7 @@ Partial Public Class FRAMEWORK
             lblMsg.Text = text
         End If
 
-        layout.Controls.Add(lblMsg, 1, 0)
+        layout.Controls.Add(lblMsg, 0, 0)
 
         ' ==== Buttons ====
         Dim btnList As New List(Of Button)
@@ -398,7 +398,7 @@ Partial Public Class FRAMEWORK
             Sub(senderFrm, eFrm)
                 If eFrm.Button = MouseButtons.Left Then
                     ReleaseCapture()
-                    SendMessage(pForm.Handle, HTCAPTION, 0, 0)
+                    SendMessage(pForm.Handle, WM_NCLBUTTONDOWN, HTCAPTION, 0)
                 End If
             End Sub
 
@@ -687,7 +687,7 @@ Partial Public Class FRAMEWORK
                 If Directory.Exists(opt1) Then
                     If Not overwrite Then Return "ERR_TARGET_EXISTS"
                 End If
-                Directory.CreateDirectory(opt1)
+                Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(opt1)))
                 Directory.Move(pfad, opt1)
                 Return "MOVED"
 
@@ -716,7 +716,7 @@ Partial Public Class FRAMEWORK
 
                 ' The folder itself is kept. A failure partway leaves the parts already deleted
                 ' gone.
-                For Each dir In Directory.GetDirectories(pfad)
+                For Each dir As String In Directory.GetDirectories(pfad)
                     Directory.Delete(dir, True)
                 Next
 

@@ -1,11 +1,11 @@
 Imports System.Runtime.InteropServices
 
-<Guid("3A5C6C7F-9C63-46F8-A4EA-4E5C5093F631"), ComClass(FRAMEWORK.ClassId, FRAMEWORK.InterfaceId, FRAMEWORK.EventsId), ClassInterface(ClassInterfaceType.None)>
+<ComClass(FRAMEWORK.ClassId, FRAMEWORK.InterfaceId, FRAMEWORK.EventsId)>
 Partial Public Class FRAMEWORK
 
     ''' <summary>
-    ''' Must match the Guid attribute above. Changing any of these IDs breaks registration for COM
-    ''' clients already built against them.
+    ''' ComClass above gives the class and its interfaces these IDs. Changing any of them breaks
+    ''' registration for COM clients already built against them.
     ''' </summary>
     Public Const ClassId As String = "3A5C6C7F-9C63-46F8-A4EA-4E5C5093F631"
     Public Const InterfaceId As String = "9C2A5790-3A0F-47AF-AB42-0E5B7BB4D9F4"
@@ -16,27 +16,11 @@ Partial Public Class FRAMEWORK
 
     Dim MCAppPath As String
 
-    <DllImport("user32.dll")>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As IntPtr
-    End Function
-
-    <DllImportAttribute("user32.dll")>
-    Private Shared Function ReleaseCapture() As Boolean
-    End Function
-
     ''' <summary>
     ''' With HTCAPTION, this message makes Windows treat a click as one on the title bar.
     ''' </summary>
     Const WM_NCLBUTTONDOWN As Integer = &HA1
     Private Const HTCAPTION As Integer = 2
-
-    ''' <summary>
-    ''' The Unicode overload is needed because EM_SETCUEBANNER expects a wide-character string as
-    ''' lParam.
-    ''' </summary>
-    <DllImport("user32.dll", CharSet:=CharSet.Unicode)>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Int32, ByVal wParam As IntPtr, ByVal lParam As String) As IntPtr
-    End Function
 
     Private Const EM_SETCUEBANNER = &H1501
 

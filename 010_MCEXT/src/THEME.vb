@@ -2,13 +2,6 @@ Imports System.Runtime.InteropServices
 Imports System.ComponentModel
 
 Module THEME
-    ''' <summary>
-    ''' The section comes back as "key=value" entries separated by null characters. Declare Unicode
-    ''' lets a .NET String serve as the buffer.
-    ''' </summary>
-    Private Declare Unicode Function GetPrivateProfileSection Lib "kernel32.dll" _
-      (lpAppName As String, lpReturnedString As String, nSize As Integer,
-       lpFileName As String) As Integer
 
     Public Function ReadSectionTHEME(iniPath As String, section As String) As Dictionary(Of String, String)
         ' The buffer holds 32767 characters, and a longer section comes back cut short.
