@@ -135,131 +135,6 @@ Partial Public Class FRAMEWORK
         End Try
     End Function
     ''' <summary>
-    ''' Keep this in step with getDatumVonBis when changing the day rules, since the two are
-    ''' separate copies.
-    ''' </summary>
-    Private Function getDatumVonBisAmbXML(ByVal startDatum As Date,
-                                          ByVal entDatum As Date,
-                                          ByVal ohneFeiertage As Boolean,
-                                          ByVal ohneSamstage As Boolean,
-                                          ByVal ohneSonntage As Boolean,
-                                          ByVal inklLetzterTag As Boolean,
-                                          ByVal bundesLand As String) As List(Of myList)
-        ' Achtung: diese Funktion wir verwendet für die AmbXML
-        Try
-            Dim chkDatum As String = ""
-            Dim strJahr As String = ""
-            Dim tmpCounter As Integer = 0
-            Dim tmpTag As String = ""
-            Dim ignoriertFT As Boolean
-            Dim berechnungOhneFeiertag As Boolean
-            Dim berechnungOhneSamstag As Boolean
-            Dim berechnungOhneSonntag As Boolean
-            Dim istFeiertag As Boolean
-            Dim noOrderDay As Boolean
-
-            Dim tmpList As New List(Of myList)
-            Dim tmpCount As Integer = DateDiff("d", startDatum, entDatum)
-
-            If inklLetzterTag Then tmpCount = tmpCount + 1
-
-            For i As Integer = 1 To tmpCount
-                If i = 1 Then
-                    tmpCounter = 0
-                Else
-                    tmpCounter = tmpCounter + 1
-                End If
-                berechnungOhneFeiertag = False
-                berechnungOhneSamstag = False
-                berechnungOhneSonntag = False
-                istFeiertag = False
-                noOrderDay = False
-
-                chkDatum = DateAdd("d", tmpCounter, startDatum).ToShortDateString
-                strJahr = chkDatum.Substring(chkDatum.Length - 4)
-
-                If ohneFeiertage Then
-                    For pTag As feiertage = feiertage.NewYearsDay To feiertage.ftWeihnachtsfeiertag2  ' <---  NewYearsDay wg. enumeration bei 1 beginnend
-                        If chkDatum = Feiertagsdatum(pTag, strJahr).ToShortDateString Then
-                            ' Prüfen ob in diesem Tag ein Feiertag ist
-                            If IstFeiertagIn(pTag) Then
-                                ' ja, somit nicht weiter prüfen
-                                ignoriertFT = True
-                                If ohneFeiertage Then
-                                    berechnungOhneFeiertag = True
-                                    noOrderDay = True
-                                End If
-                                istFeiertag = True
-                                Exit For
-                            Else
-                                If IstFeiertagIn(pTag, getBundeslandname(bundesLand)) Then
-                                    ' ja, somit nicht weiter prüfen
-                                    ignoriertFT = True
-                                    If ohneFeiertage Then
-                                        berechnungOhneFeiertag = True
-                                        noOrderDay = True
-                                    End If
-                                    istFeiertag = True
-                                    Exit For
-                                End If
-                            End If
-
-                        End If
-                    Next pTag
-                End If
-
-                If ohneSamstage And Not ignoriertFT Then
-                    Dim tmpDay As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-                    If tmpDay = 7 Then
-                        ignoriertFT = True
-                        berechnungOhneSamstag = True
-                        noOrderDay = True
-                    End If
-                End If
-                If ohneSonntage And Not ignoriertFT Then
-                    Dim tmpDay As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-                    If tmpDay = 1 Then
-                        ignoriertFT = True
-                        berechnungOhneSonntag = True
-                        noOrderDay = True
-                    End If
-                End If
-
-                Dim tmpW As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-                Select Case tmpW
-                    Case 1
-                        tmpTag = "So"
-                    Case 2
-                        tmpTag = "Mo"
-                    Case 3
-                        tmpTag = "Di"
-                    Case 4
-                        tmpTag = "Mi"
-                    Case 5
-                        tmpTag = "Do"
-                    Case 6
-                        tmpTag = "Fr"
-                    Case 7
-                        tmpTag = "Sa"
-                End Select
-
-                If Not ignoriertFT Then
-                    tmpList.Add(New myList With {.datum = chkDatum,
-                                                 .WeekdayLabel = tmpTag,
-                                                 .berechnungOhneFeiertag = berechnungOhneFeiertag,
-                                                 .berechnungOhneSamstag = berechnungOhneSamstag,
-                                                 .berechnungOhneSonntag = berechnungOhneSonntag,
-                                                 .istFeiertag = istFeiertag,
-                                                 .noOrderDay = noOrderDay}) ' ---> Der NoorderDay ist neu!
-                End If
-                ignoriertFT = False
-            Next
-            Return tmpList
-        Catch ex As Exception
-            MsgBox(ex.Message)
-        End Try
-    End Function
-    ''' <summary>
     ''' Returns the date on which a stay of dauer counted days ends, with aufDatum as day one.
     ''' Example: start on Friday, dauer 3, without Saturdays and Sundays gives Monday as day 2 and
     ''' Tuesday as day 3.
@@ -391,7 +266,9 @@ Partial Public Class FRAMEWORK
         End Try
     End Function
     ''' <summary>
-    ''' Takes the same inputs as getOrderDays but builds its days with getDatumVonBisAmbXML.
+    ''' Takes the same inputs as getOrderDays. Its days come from getDatumVonBis, whose copy for this
+    ''' function (getDatumVonBisAmbXML in OBNOLOR) holds the same rules; the interruption dates are
+    ''' read but, as in OBNOLOR, not removed.
     ''' </summary>
     Private Function getAmbOrderDaysXML(ByVal PatientID As Long,
                                         ByVal aufDatum As Date,
@@ -407,7 +284,7 @@ Partial Public Class FRAMEWORK
         Dim dbe As New DAO.DBEngine
         Dim tmpList As New List(Of myList)
         Try
-            tmpList = getDatumVonBisAmbXML(aufDatum, entDatum, ohneFeiertage, ohneSamstage, ohneSonntage, inklLetzterTag, BundeslandDigit)
+            tmpList = getDatumVonBis(aufDatum, entDatum, ohneFeiertage, ohneSamstage, ohneSonntage, inklLetzterTag, BundeslandDigit)
 
             If tmpList.Count = 0 Then Exit Function
             If dbName <> "" Then
