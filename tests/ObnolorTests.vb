@@ -1,6 +1,5 @@
 ' 007_OBNOLOR: each job group through ExecuteClass, as the script host calls it (German culture:
 ' dates arrive as "01.03.2024"). Interruptions come from a SQLite file read through the DAO stand-in.
-Imports System.Data
 Imports System.Globalization
 Imports System.Threading
 Imports System.Windows.Forms
@@ -29,17 +28,8 @@ Public Class ObnolorTests
 
     ''' <summary>A SQLite file with unterbrechungen(patientid, datum): patient 7 on 4 and 5 March 2024, patient 8 on 6 March.</summary>
     Private Function MakeDatabase() As String
-        Dim file As String = Path.Combine(_dir, "unterbrechungen.db")
-        Dim connectionType As Type = Type.GetType("Mono.Data.Sqlite.SqliteConnection, Mono.Data.Sqlite, Version=4.0.0.0, Culture=neutral, PublicKeyToken=0738eb9f132ed756", True)
-        Using connection As IDbConnection = CType(Activator.CreateInstance(connectionType, "Data Source=" & file), IDbConnection)
-            connection.Open()
-            Using command As IDbCommand = connection.CreateCommand()
-                command.CommandText = "create table unterbrechungen(patientid integer, datum datetime);" &
-                    "insert into unterbrechungen values (7, '2024-03-05'), (7, '2024-03-04'), (8, '2024-03-06')"
-                command.ExecuteNonQuery()
-            End Using
-        End Using
-        Return file
+        Return InterruptionDatabase.Create(Path.Combine(_dir, "unterbrechungen.db"),
+            Tuple.Create(7, "2024-03-05"), Tuple.Create(7, "2024-03-04"), Tuple.Create(8, "2024-03-06"))
     End Function
 
     ''' <summary>Clicks the button with this text in the next dialog that opens on this thread (typing into its text box first).</summary>
