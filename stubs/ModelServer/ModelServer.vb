@@ -16,6 +16,7 @@ Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Threading
+Imports NAudio.Wave
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
@@ -339,44 +340,26 @@ Public Class ModelServer
         Return -1
     End Function
 
-    ''' <summary>Reads PCM (8/16/24/32 bit) or 32-bit float WAV data, mixed to mono, as -1..1.</summary>
+    ''' <summary>Reads PCM (8/16/24/32 bit) or 32-bit float WAV data (NAudio), mixed to mono, as -1..1.</summary>
     Private Shared Function ReadWave(file As Byte(), ByRef samples As Single(), ByRef rate As Integer) As Boolean
-        If file.Length < 12 OrElse Encoding.ASCII.GetString(file, 0, 4) <> "RIFF" OrElse Encoding.ASCII.GetString(file, 8, 4) <> "WAVE" Then Return False
-        Dim format, channels, bits As Integer
-        Dim position = 12
-        While position + 8 <= file.Length
-            Dim chunkId = Encoding.ASCII.GetString(file, position, 4)
-            Dim chunkSize = CInt(Math.Min(BitConverter.ToUInt32(file, position + 4), CUInt(file.Length - position - 8)))
-            Dim data = position + 8
-            If chunkId = "fmt " AndAlso chunkSize >= 16 Then
-                format = BitConverter.ToUInt16(file, data)
-                channels = BitConverter.ToUInt16(file, data + 2)
-                rate = BitConverter.ToInt32(file, data + 4)
-                bits = BitConverter.ToUInt16(file, data + 14)
-                If format = &HFFFE AndAlso chunkSize >= 26 Then format = BitConverter.ToUInt16(file, data + 24)
-            ElseIf chunkId = "data" AndAlso channels > 0 AndAlso rate > 0 Then
-                If Not ((format = 1 AndAlso (bits = 8 OrElse bits = 16 OrElse bits = 24 OrElse bits = 32)) OrElse (format = 3 AndAlso bits = 32)) Then Return False
-                Dim frameBytes = channels * bits \ 8
-                Dim frames = chunkSize \ frameBytes
-                samples = New Single(frames - 1) {}
-                For frame = 0 To frames - 1
-                    Dim sum As Double = 0
-                    For channel = 0 To channels - 1
-                        Dim offset = data + frame * frameBytes + channel * (bits \ 8)
-                        Select Case bits
-                            Case 8 : sum += (file(offset) - 128) / 128.0
-                            Case 16 : sum += BitConverter.ToInt16(file, offset) / 32768.0
-                            Case 24 : sum += ((CInt(file(offset + 2)) << 24 Or CInt(file(offset + 1)) << 16 Or CInt(file(offset)) << 8) >> 8) / 8388608.0
-                            Case Else : sum += If(format = 3, BitConverter.ToSingle(file, offset), BitConverter.ToInt32(file, offset) / 2147483648.0)
-                        End Select
-                    Next
-                    samples(frame) = CSng(sum / channels)
-                Next
+        Try
+            Using reader As New WaveFileReader(New MemoryStream(file))
+                Dim provider = reader.ToSampleProvider()
+                Dim channels = provider.WaveFormat.Channels
+                Dim all As New List(Of Single)()
+                Dim buffer = New Single(provider.WaveFormat.SampleRate * channels - 1) {}
+                Dim count = provider.Read(buffer, 0, buffer.Length)
+                While count > 0
+                    all.AddRange(buffer.Take(count))
+                    count = provider.Read(buffer, 0, buffer.Length)
+                End While
+                samples = Enumerable.Range(0, all.Count \ channels).Select(Function(frame) Enumerable.Range(0, channels).Sum(Function(channel) all(frame * channels + channel)) / channels).ToArray()
+                rate = provider.WaveFormat.SampleRate
                 Return True
-            End If
-            position = data + chunkSize + (chunkSize And 1)
-        End While
-        Return False
+            End Using
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is EndOfStreamException
+            Return False
+        End Try
     End Function
 
     ' ---- speech ----
@@ -455,24 +438,11 @@ Friend Module ToneCode
     End Function
 
     Public Function WaveFile(pcm As Byte()) As Byte()
-        Using stream As New MemoryStream()
-            Using writer As New BinaryWriter(stream)
-                writer.Write(Encoding.ASCII.GetBytes("RIFF"))
-                writer.Write(36 + pcm.Length)
-                writer.Write(Encoding.ASCII.GetBytes("WAVEfmt "))
-                writer.Write(16)
-                writer.Write(1S)
-                writer.Write(1S)
-                writer.Write(SampleRate)
-                writer.Write(SampleRate * 2)
-                writer.Write(2S)
-                writer.Write(16S)
-                writer.Write(Encoding.ASCII.GetBytes("data"))
-                writer.Write(pcm.Length)
-                writer.Write(pcm)
-            End Using
-            Return stream.ToArray()
+        Dim stream As New MemoryStream()
+        Using writer As New WaveFileWriter(stream, New WaveFormat(SampleRate, 16, 1))
+            writer.Write(pcm, 0, pcm.Length)
         End Using
+        Return stream.ToArray()
     End Function
 
     ''' <summary>The text of a tone sequence, or Nothing when the audio is anything else.</summary>
