@@ -1,5 +1,4 @@
 Imports System.Net.Http
-Imports System.Runtime.ExceptionServices
 Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports System.Windows.Forms
@@ -31,7 +30,6 @@ Friend NotInheritable Class TranscriptFixture
     Public ReadOnly Messages As New List(Of String)
     Private ReadOnly _config As String = Path.Combine(Root, "MC", "CONFIG")
     Private ReadOnly _userIni As String = Path.Combine(_config, "USER", "AI_tester.INI")
-    Private ReadOnly _context As New AIHotkeyUiContext()
     Private ReadOnly _arguments As String() = Environment.GetCommandLineArgs()
     Private ReadOnly _dataHome As String = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
     Private WithEvents _dialogTimer As New System.Windows.Forms.Timer With {.Interval = 50}
@@ -42,25 +40,11 @@ Friend NotInheritable Class TranscriptFixture
     End Function
 
     Public Shared Sub Run(body As Action(Of TranscriptFixture))
-        Dim failure As ExceptionDispatchInfo = Nothing
-        Dim worker As New Thread(Sub()
-                                     Dim autoInstall = WindowsFormsSynchronizationContext.AutoInstall
-                                     Try
-                                         WindowsFormsSynchronizationContext.AutoInstall = False
-                                         Using fixture As New TranscriptFixture()
-                                             SynchronizationContext.SetSynchronizationContext(fixture._context)
-                                             body(fixture)
-                                         End Using
-                                     Catch ex As Exception
-                                         failure = ExceptionDispatchInfo.Capture(ex)
-                                     Finally
-                                         WindowsFormsSynchronizationContext.AutoInstall = autoInstall
-                                     End Try
-                                 End Sub)
-        worker.SetApartmentState(ApartmentState.STA)
-        worker.Start()
-        worker.Join()
-        If failure IsNot Nothing Then failure.Throw()
+        AIHotkeyTestKit.RunUi(Sub()
+                                  Using fixture As New TranscriptFixture()
+                                      body(fixture)
+                                  End Using
+                              End Sub)
     End Sub
 
     Private Sub New()
@@ -129,13 +113,7 @@ Friend NotInheritable Class TranscriptFixture
     End Function
 
     Public Sub Pump(done As Func(Of Boolean))
-        Dim deadline = DateTime.Now.AddSeconds(30)
-        Do Until done()
-            If DateTime.Now > deadline Then Throw New TimeoutException("Bedingung nicht erreicht.")
-            _context.Drain()
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
+        AIHotkeyTestKit.Pump(done, 30)
     End Sub
 
     ''' <summary>Closes the message boxes (MSGFRM) and keeps their text.</summary>
