@@ -30,12 +30,11 @@ Public Class PromptsCfgTests
         Return file
     End Function
 
-    ''' <summary>Shows the form with /PROMPTS="file" as its command line; onLoad runs right after the form's own Load.</summary>
-    Private Shared Function Start(file As String, Optional onLoad As EventHandler = Nothing) As AIPROMPTSCFGFRM
+    ''' <summary>Shows the form with /PROMPTS="file" as its command line.</summary>
+    Private Shared Function Start(file As String) As AIPROMPTSCFGFRM
         Dim app As Object = Part.GetType("AI_PROMPTSCFG.My.MyProject").GetProperty("Application", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
         GetType(ConsoleApplicationBase).GetProperty("InternalCommandLine", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(app, New ReadOnlyCollection(Of String)({"/PROMPTS=""" & file & """"}))
         Dim form As New AIPROMPTSCFGFRM()
-        If onLoad IsNot Nothing Then AddHandler form.Load, onLoad
         form.Show()
         Return form
     End Function
@@ -122,9 +121,10 @@ Public Class PromptsCfgTests
         Dim first As AIPROMPTSCFGFRM = Start(file)
         first.SetBounds(33, 44, 1000, 700)
         Click(first, "Button3")
-        ' Read right after the form's own Load: Mono centres a CenterScreen form only after Load.
-        Dim restored As Rectangle
-        Dim second As AIPROMPTSCFGFRM = Start(file, Sub(sender, e) restored = CType(sender, Form).Bounds)
+        ' Where the window stands once shown (Mono places a form by its StartPosition after Load).
+        Dim second As AIPROMPTSCFGFRM = Start(file)
+        Application.DoEvents()
+        Dim restored As Rectangle = second.Bounds
         second.Close()
         Assert.Equal(New Rectangle(33, 44, 1000, 603), restored)
     End Sub
