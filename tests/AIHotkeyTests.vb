@@ -399,6 +399,26 @@ Public Class AIHotkeyTests
     End Sub
 
     <Fact>
+    Public Sub KillProgWildcard_EndsTheCompanionsStartedAsTheTrayStartsThem()
+        Using fixture As New AIHotkeyFixture()
+            Dim folder = AppDomain.CurrentDomain.BaseDirectory
+            Dim transcript = Process.Start(New ProcessStartInfo(Path.Combine(folder, "AI-TRANSCRIPT.exe"), $"""{fixture.UserIni};tester;;{fixture.ModelIni};{AIHotkeyMod.TranscriptRulesFile}""") With {.UseShellExecute = True})
+            Dim bar = Process.Start(New ProcessStartInfo(Path.Combine(folder, "AI-BAR.exe"), $"""{fixture.UserIni}"" /PARENT={Process.GetCurrentProcess().Id}") With {.UseShellExecute = True})
+            Try
+                Thread.Sleep(2000) ' running, as when the settings are reloaded
+                ' In the order of StartCompanionApplications: the ended AI-TRANSCRIPT must not stop the second lookup.
+                Assert.True(AIHotkeyMod.KillProgWildcard("AI-TRANSCRIPT"))
+                Assert.True(AIHotkeyMod.KillProgWildcard("AI-BAR"))
+                Assert.True(transcript.WaitForExit(10000) AndAlso bar.WaitForExit(10000))
+            Finally
+                For Each companion In {transcript, bar}
+                    If Not companion.HasExited Then companion.Kill()
+                Next
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SpeechBoxHotkey_ShowsTheSpeechBox()
         RunUi(Sub()
                   Using fixture As New AIHotkeyFixture(), frame = fixture.StartFrame()

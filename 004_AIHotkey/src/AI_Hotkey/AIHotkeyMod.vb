@@ -113,9 +113,15 @@ Module AIHotkeyMod
             Dim GefundeneProzesse As Boolean
 
             For Each aProzess As Process In myProzess
-                If InStr(aProzess.ProcessName.ToUpper, ProcessName.ToUpper) Then
+                ' Under Mono a program runs in the runtime's process ("mono-sgen"); Linux names its
+                ' program file in /proc/<id>/cmdline.
+                Dim CmdLine As String = "/proc/" & aProzess.Id & "/cmdline"
+                Dim ProgramFile As String = If(IO.File.Exists(CmdLine), IO.File.ReadAllText(CmdLine).Split(ChrW(0)).Skip(1).FirstOrDefault(Function(Arg) Arg.EndsWith(".exe", StringComparison.OrdinalIgnoreCase)), "")
+                If InStr(aProzess.ProcessName.ToUpper, ProcessName.ToUpper) OrElse InStr(IO.Path.GetFileName(ProgramFile & "").ToUpper, ProcessName.ToUpper) Then
                     If aProzess.SessionId = Process.GetCurrentProcess.SessionId Then
                         aProzess.Kill()
+                        ' An ended process that still stands in the list (Mono) makes the next lookup throw.
+                        aProzess.WaitForExit(3000)
                         GefundeneProzesse = True
                     End If
                 End If
