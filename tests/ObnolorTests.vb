@@ -243,6 +243,31 @@ Public Class ObnolorTests
         Assert.Equal("Yes", Run("DLGMESSAGE", "Weiter?", "frage", "yesno", "Frage"))
         AnswerWith("OK")
         Assert.Equal("#000000", Run("SYSCOLOR", "mc"))
+        AnswerWith("Abbrechen")
+        Assert.Equal("", _plugin.SHOW_COLOR_DIALOG())
+    End Sub
+
+    <Fact>
+    Public Sub ColorDialogReturnsTheTileClickedAfterTheMouseCrossedOthers()
+        ' The X pointer (xdotool) crosses three tiles of the first row and clicks the third of the second.
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 500}
+        Dim ticks As Integer = 0
+        AddHandler timer.Tick,
+            Sub()
+                ticks += 1
+                Dim dialog As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Controls.OfType(Of FlowLayoutPanel)().Any())
+                If ticks = 2 AndAlso dialog IsNot Nothing Then
+                    Dim tiles = dialog.Controls.OfType(Of FlowLayoutPanel)().First().Controls
+                    Dim moves = {tiles(0), tiles(1), tiles(2), tiles(10)}.Select(Function(tile) tile.PointToScreen(New Drawing.Point(14, 14))).Select(Function(p) $"mousemove {p.X} {p.Y} sleep 0.3")
+                    Process.Start("xdotool", String.Join(" ", moves) & " click 1")
+                ElseIf ticks > 20 Then ' no answer: close the dialog so the run can't hang
+                    timer.Stop()
+                    If dialog IsNot Nothing Then dialog.Close()
+                End If
+            End Sub
+        timer.Start()
+        Assert.Equal("#4A148C", _plugin.SHOW_COLOR_DIALOG())
+        timer.Stop()
     End Sub
 
 End Class

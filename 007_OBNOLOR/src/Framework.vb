@@ -2717,9 +2717,17 @@ Public Class FRAMEWORK
 				.Margin = New Padding(4),
 				.Cursor = Cursors.Hand
 			}
-			' Hover-Effekt/Kachel-Rahmen
-			AddHandler colorPanelKlick.MouseEnter, Sub() colorPanelKlick.BorderStyle = BorderStyle.FixedSingle
-			AddHandler colorPanelKlick.MouseLeave, Sub() colorPanelKlick.BorderStyle = BorderStyle.None
+			' Hover-Effekt/Kachel-Rahmen, gezeichnet: ein BorderStyle-Wechsel erzeugt das Fenster unter Mono neu
+			Dim hover As Boolean = False
+			AddHandler colorPanelKlick.MouseEnter, Sub()
+															   hover = True
+															   colorPanelKlick.Invalidate()
+														   End Sub
+			AddHandler colorPanelKlick.MouseLeave, Sub()
+															   hover = False
+															   colorPanelKlick.Invalidate()
+														   End Sub
+			AddHandler colorPanelKlick.Paint, Sub(sender, e) If hover Then ControlPaint.DrawBorder(e.Graphics, colorPanelKlick.ClientRectangle, Color.Black, ButtonBorderStyle.Solid)
 
 			' Auswahl übernehmen und beenden
 			AddHandler colorPanelKlick.Click, Sub()
