@@ -4,16 +4,16 @@ Module ReadINIAndRegMod
     ''' <summary>
     '''     Reads a value out of an ini file
     ''' </summary>
-    ''' <returns>Value or "" if section or key is not existing</returns>
+    ''' <returns>Value or StdValue if section or key is not existing</returns>
     Public Function ReadIni(ByVal iniFilePath As String, ByVal section As String, ByVal key As String, Optional ByVal StdValue As String = "") As String
         Try
             ' Values longer than the buffer (6000 characters less the terminator) come back
             ' truncated.
             Dim txt As New StringBuilder(6000)
             Dim returnValue As String = ""
-            Dim Lstr_Leer As String = ""
+            Dim Lstr_Leer As String = StdValue
 
-            ' The default passed is empty, so a missing section or key yields "".
+            ' The caller's default is passed, so a missing section or key yields StdValue.
             GetPrivateProfileString(section, key, Lstr_Leer, txt, txt.Capacity, iniFilePath)
             If txt Is Nothing Then
                 returnValue = StdValue
@@ -114,8 +114,8 @@ Module ReadINIAndRegMod
 
     Public Sub SaveWinsizeReg(ByRef Myform As Form, ByVal ProduktName As String)
         Try
-            ' Bounds are skipped while maximized, so the stored normal size keeps its value.
-            If Myform.WindowState <> FormWindowState.Maximized Then
+            ' Bounds are skipped while maximized or minimized, so the stored normal size keeps its value.
+            If Myform.WindowState = FormWindowState.Normal Then
                 My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\WELDENOR SOFTWARE\" & ProduktName & "\POS", "TOP", Myform.Top)
                 My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\WELDENOR SOFTWARE\" & ProduktName & "\POS", "LEFT", Myform.Left)
                 My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\WELDENOR SOFTWARE\" & ProduktName & "\POS", "WIDTH", Myform.Width)
