@@ -103,23 +103,25 @@ Public NotInheritable Class PatientExpressionResolver
     ''' onto the current ObjectNameAliases.
     ''' </summary>
     Public Function GetPatientFromExpression(Betreff As String, Text As String, ByRef Extractettext As String, ByRef ExtractedObjectName As String, CaseNumberWordsValue As String, ObjectNameAliasesValue As String) As Long
-        If Not String.IsNullOrWhiteSpace(CaseNumberWordsValue) Then
-            'CaseNumberWords wird als durch ";", "|" oder "," getrennte Liste übergeben.
-            Me.CaseNumberWords = SplitConfigurationValues(CaseNumberWordsValue, True)
-        End If
+        SyncLock _stateLock
+            If Not String.IsNullOrWhiteSpace(CaseNumberWordsValue) Then
+                'CaseNumberWords wird als durch ";", "|" oder "," getrennte Liste übergeben.
+                Me.CaseNumberWords = SplitConfigurationValues(CaseNumberWordsValue, True)
+            End If
 
-        If Not String.IsNullOrWhiteSpace(ObjectNameAliasesValue) Then
-            'ObjectNameAliases wird als durch ";" oder "|" getrennte Liste von Alias=Name übergeben.
-            'Es ergänzt die eingebauten Dokumentationsarten um neue Wortarten.
-            Dim aliases As IDictionary(Of String, String) = CreateDefaultObjectNameAliases()
-            ' A later alias with the same key overrides a built-in one.
-            For Each [alias] As KeyValuePair(Of String, String) In ParseObjectNameAliases(ObjectNameAliasesValue)
-                aliases([alias].Key) = [alias].Value
-            Next
-            Me.ObjectNameAliases = aliases
-        End If
+            If Not String.IsNullOrWhiteSpace(ObjectNameAliasesValue) Then
+                'ObjectNameAliases wird als durch ";" oder "|" getrennte Liste von Alias=Name übergeben.
+                'Es ergänzt die eingebauten Dokumentationsarten um neue Wortarten.
+                Dim aliases As IDictionary(Of String, String) = CreateDefaultObjectNameAliases()
+                ' A later alias with the same key overrides a built-in one.
+                For Each [alias] As KeyValuePair(Of String, String) In ParseObjectNameAliases(ObjectNameAliasesValue)
+                    aliases([alias].Key) = [alias].Value
+                Next
+                Me.ObjectNameAliases = aliases
+            End If
 
-        Return GetPatientFromExpression(Betreff, Text, Extractettext, ExtractedObjectName)
+            Return GetPatientFromExpression(Betreff, Text, Extractettext, ExtractedObjectName)
+        End SyncLock
     End Function
 
     Public Function GetPatientFromExpression(Betreff As String, Text As String, ByRef Extractettext As String, ByRef ExtractedObjectName As String) As Long
