@@ -354,7 +354,6 @@ Public Class SettingsWindow
         If _currentModel Is Nothing Then Return True
 
         Try
-            Dim wasEnabled = _currentModel.Enabled
             Dim sectionName = SectionNameTextBox.Text.Trim()
             If sectionName.Length = 0 Then
                 Throw New InvalidDataException("Der interne Profilname darf nicht leer sein.")
@@ -580,10 +579,9 @@ Public Class SettingsWindow
                 ConnectionTestStatusText.Foreground = New SolidColorBrush(Color.FromRgb(255, 200, 92))
             End If
 
-            ' An enable request is honoured only if the profile was enabled before this capture or
-            ' its fingerprint still matches the last successful test. Otherwise the profile and
-            ' the check box are both switched off.
-            If enableRequested AndAlso (wasEnabled OrElse IsActivationValidated(_currentModel)) Then
+            ' An enable request is honoured only if the profile's fingerprint still matches the
+            ' last successful test. Otherwise the profile and the check box are both switched off.
+            If enableRequested AndAlso IsActivationValidated(_currentModel) Then
                 _currentModel.Enabled = True
             Else
                 _currentModel.Enabled = False
@@ -1065,8 +1063,8 @@ Public Class SettingsWindow
             Return
         End If
 
-        ' Enabled is already True after capture only when the profile was enabled before or its
-        ' fingerprint still matches, so no test is needed.
+        ' Enabled is already True after capture only when the profile's fingerprint still
+        ' matches, so no test is needed.
         If model.Enabled Then
             RefreshProfileButtons()
             Return
