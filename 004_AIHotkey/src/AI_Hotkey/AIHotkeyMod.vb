@@ -68,9 +68,10 @@ Module AIHotkeyMod
 
     Public Sub ShowMessageBox(Text As String)
         Try
-            Dim MyMFRM As New MSGFRM
-            MyMFRM.Label1.Text = Text
-            MyMFRM.ShowDialog()
+            Using MyMFRM As New MSGFRM
+                MyMFRM.Label1.Text = Text
+                MyMFRM.ShowDialog()
+            End Using
         Catch ex As Exception
         End Try
 
