@@ -28,10 +28,14 @@ Public Class MINIMSG
         path.AddArc(rectf.X, rectf.Bottom - radiusSize, radiusSize, radiusSize, 90, 90)
         path.CloseFigure()
 
+        Dim oldRegion As Region = Region
         Region = New Region(path)
+        If oldRegion IsNot Nothing Then oldRegion.Dispose()
         Dim p As Pen = New Pen(Color.FromArgb(50, 50, 54), 4)
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
         e.Graphics.DrawPath(p, path)
+        p.Dispose()
+        path.Dispose()
     End Sub
 
     Private Sub PictureBox1_Click(sender As Object, e As EventArgs) Handles PictureBox1.Click
