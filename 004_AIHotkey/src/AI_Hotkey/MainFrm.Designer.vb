@@ -66,7 +66,7 @@ Partial Class MainFrm
         Me.KorrigierenToolStripMenuItem.Image = My.Resources.KIMINI2
         Me.KorrigierenToolStripMenuItem.Name = "KorrigierenToolStripMenuItem"
         Me.KorrigierenToolStripMenuItem.Size = New System.Drawing.Size(368, 32)
-        Me.KorrigierenToolStripMenuItem.Text = "Korrigieren & Gramatik"
+        Me.KorrigierenToolStripMenuItem.Text = "Korrigieren && Gramatik"
         '
         'VerbessernToolStripMenuItem
         '
