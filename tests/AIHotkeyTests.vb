@@ -301,6 +301,12 @@ Public Class AIHotkeyTests
                       frame.Send(MainFrm.CUSTOM_MESSAGE, 1000)
                       Pump(Function() Not AIHotkeyMod.IsRunning)
                       Assert.Equal("Antwort von chat-b auf 2 Wörter: Erste" & vbCrLf & "Zweite", File.ReadAllText(AIHotkeyMod.QueueFileANT, Text.Encoding.GetEncoding(1252)).TrimEnd())
+                      ' Without MAXTOKENS the set limit applies; the request's DIREKTTOAPP leaves the setting alone.
+                      File.WriteAllLines(AIHotkeyMod.QueueFileANF, {"[AI]", "ANFRAGE=Dritte", "MODEL=Second", "[RUN]", "DIREKTTOAPP=1"}, Text.Encoding.GetEncoding(1252))
+                      frame.Send(MainFrm.CUSTOM_MESSAGE, 1000)
+                      Pump(Function() Not AIHotkeyMod.IsRunning)
+                      Assert.Equal("Antwort von chat-b auf 1 Wörter: Dritte", File.ReadAllText(AIHotkeyMod.QueueFileANT, Text.Encoding.GetEncoding(1252)).TrimEnd())
+                      Assert.False(AIHotkeyMod.DirektToApp)
                   End Using
               End Sub)
     End Sub

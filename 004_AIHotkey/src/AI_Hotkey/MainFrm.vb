@@ -52,6 +52,7 @@ Public Class MainFrm
     Private _settingsReloadScheduled As Boolean
     Private _startupCompleted As Boolean
     Private _transcriptProcessId As Integer
+    Private _queueDirektToApp As Boolean
 
     Private Sub Form1_Load(ByVal sender As System.Object,
                            ByVal e As System.EventArgs) Handles MyBase.Load
@@ -542,12 +543,16 @@ Public Class MainFrm
         roundedPath.CloseFigure()
 
         ' Region des Formulars setzen, um die abgerundeten Ecken zu erzeugen
+        Dim previousRegion As Region = Me.Region
         Me.Region = New Region(roundedPath)
+        If previousRegion IsNot Nothing Then previousRegion.Dispose()
 
         ' Randfarbe setzen
         Dim borderPen As Pen = New Pen(Color.FromArgb(70, 70, 70), 4)
         e.Graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias
         e.Graphics.DrawPath(borderPen, roundedPath)
+        borderPen.Dispose()
+        roundedPath.Dispose()
 
     End Sub
 
@@ -698,10 +703,13 @@ Public Class MainFrm
 
                     AIHotkeyMod.ShowMain = False
                 End If
+            Else
+                StartCompanionApplications()
             End If
 
         Catch ex As Exception
-
+            WriteStartupFailure(ex)
+            AIHotkeyMod.ShowMessageBox($"Die geänderten Einstellungen konnten nicht neu geladen werden:{Environment.NewLine}{ex.Message}")
         End Try
     End Sub
 
@@ -901,10 +909,9 @@ Public Class MainFrm
                 Dim ShowTooltip As Boolean = Val(IniFile.ReadIni(DateiPfad, "AI", "SHOWTOOLTIP")) <> 0
                 Dim TopPValue As Decimal = CDec(Val(IniFile.ReadIni(DateiPfad, "AI", "TOP-P")))
                 Dim ANZText As Integer = CInt(Val(IniFile.ReadIni(DateiPfad, "AI", "N-ANZTEXT")))
-                Dim DIRKTTOAPP As Boolean = AIHotkeyMod.DirektToApp
-                AIHotkeyMod.DirektToApp = Val(IniFile.ReadIni(DateiPfad, "RUN", "DIREKTTOAPP")) <> 0
+                _queueDirektToApp = Val(IniFile.ReadIni(DateiPfad, "RUN", "DIREKTTOAPP")) <> 0
 
-                ChatGPTAnfrage(ANFRAGE, HOTKEY_ID_QUEUE, Model, AIHotkeyMod.API_PRODUKT_KEY, CInt(MaxTokens), AIHotkeyMod.Language1, AIHotkeyMod.Language2, ROLE, Temperature, TopPValue, ANZText, Clipboard, ShowTooltip)
+                ChatGPTAnfrage(ANFRAGE, HOTKEY_ID_QUEUE, Model, AIHotkeyMod.API_PRODUKT_KEY, If(String.IsNullOrWhiteSpace(MaxTokens), AIHotkeyMod.MyMaxtokens, CInt(MaxTokens)), AIHotkeyMod.Language1, AIHotkeyMod.Language2, ROLE, Temperature, TopPValue, ANZText, Clipboard, ShowTooltip)
             End If
 
         Catch ex As Exception
@@ -1119,7 +1126,7 @@ Public Class MainFrm
         End Try
 
         Dim answerText As String = response.Text
-        answerText = answerText.Replace(Chr(10), Chr(13) & Chr(10))
+        answerText = answerText.Replace(Chr(13) & Chr(10), Chr(10)).Replace(Chr(10), Chr(13) & Chr(10))
 
         AktMSG = Nothing
 
@@ -1148,7 +1155,7 @@ Public Class MainFrm
 
                     Else
 
-                        If AIHotkeyMod.AutoClipboard AndAlso AIHotkeyMod.DirektToApp Then
+                        If SETAutoClipboard AndAlso _queueDirektToApp Then
                             KeyboardSim.TapKey(86, New Byte() {17}, 10)
                         End If
 
@@ -1188,6 +1195,7 @@ Public Class MainFrm
             End Try
             AIHotkeyMod.IsRunning = False
         Catch ex As Exception
+            AIHotkeyMod.IsRunning = False
         End Try
     End Sub
 
