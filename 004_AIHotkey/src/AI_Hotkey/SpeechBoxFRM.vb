@@ -64,7 +64,9 @@ Public Class SpeechBoxFRM
         path.AddArc(rectf.X, rectf.Bottom - radiusSize, radiusSize, radiusSize, 90, 90)
         path.CloseFigure()
 
+        Dim oldRegion As Region = Region
         Region = New Region(path)
+        If oldRegion IsNot Nothing Then oldRegion.Dispose()
         If tmp <> "" Then
             tmp2 = IniFile.ReadIni(STDINIFILE, "RUN", "POPCOLORLINE")
         Else
@@ -73,6 +75,8 @@ Public Class SpeechBoxFRM
         Dim p As Pen = New Pen(TranslateColorString(tmp2), 4)
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
         e.Graphics.DrawPath(p, path)
+        p.Dispose()
+        path.Dispose()
     End Sub
 
 End Class
