@@ -221,10 +221,10 @@ Public Class TranscriptRulesForm
     Private Sub BrowseProgramButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BrowseProgramButton.Click
         If RulesGrid.CurrentRow Is Nothing Then Return
 
-        RulesGrid.CurrentRow.Cells(ActionColumn.Index).Value = StartProgramActionText
-        RulesGrid.CurrentRow.Cells(ToleranceColumn.Index).Value = "0"
-        RulesGrid.CurrentRow.Cells(InsideWordColumn.Index).Value = False
         If OpenProgramDialog.ShowDialog(Me) = DialogResult.OK Then
+            RulesGrid.CurrentRow.Cells(ActionColumn.Index).Value = StartProgramActionText
+            RulesGrid.CurrentRow.Cells(ToleranceColumn.Index).Value = "0"
+            RulesGrid.CurrentRow.Cells(InsideWordColumn.Index).Value = False
             RulesGrid.CurrentRow.Cells(ResultColumn.Index).Value = OpenProgramDialog.FileName
             _dirty = True
         End If
