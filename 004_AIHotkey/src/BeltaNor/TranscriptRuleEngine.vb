@@ -163,9 +163,8 @@ Public NotInheritable Class TranscriptRuleEngine
     Public Function TryExecuteCommand(inputText As String, ByRef matchedRule As TranscriptRule) As Boolean
         matchedRule = FindCommandRule(inputText)
         If matchedRule Is Nothing OrElse matchedRule.Action <> TranscriptRuleAction.StartProgram Then Return False
-        If Process.Start(CreateProgramStartInfo(matchedRule)) Is Nothing Then
-            Throw New InvalidOperationException("Das konfigurierte Programm konnte nicht gestartet werden.")
-        End If
+        Using startedProcess = Process.Start(CreateProgramStartInfo(matchedRule))
+        End Using
         Return True
     End Function
 
