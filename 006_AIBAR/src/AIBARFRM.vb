@@ -1307,9 +1307,10 @@ Partial Public Class AIBarFrm
                 Dim flagImage = HoleFlaggeFuerSprache(sprache)
                 Dim cloneImage As Image = Nothing
                 If flagImage IsNot Nothing Then
-                    ' Menu images are disposed when the menu closes. Each item gets its own clone
-                    ' so the image from HoleFlaggeFuerSprache is not disposed with it.
+                    ' Menu images are disposed when the menu closes. Each item gets its own clone,
+                    ' and the image from HoleFlaggeFuerSprache is released right after cloning.
                     cloneImage = DirectCast(flagImage.Clone(), Image)
+                    flagImage.Dispose()
                 End If
                 Dim languageItem As New ToolStripMenuItem(sprache, cloneImage)
                 languageItem.Tag = sprache
