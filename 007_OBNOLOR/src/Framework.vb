@@ -1345,7 +1345,7 @@ Public Class FRAMEWORK
 			End If
 			Return tmpList
 		Catch ex As Exception
-			db.Close()
+			If db IsNot Nothing Then db.Close()
 			MsgBox("GetOrderDays benötigt in jedem Fall ein gültiges Start- und Entdatum. " & ex.Message, MsgBoxStyle.Information)
 		End Try
 	End Function
@@ -1383,6 +1383,7 @@ Public Class FRAMEWORK
 				While rs.EOF = False
 					For Each p In tmpList
 						If CDate(rs("datum").Value.ToString) = CDate(p.datum) Then
+							tmpList.Remove(p)
 							Exit For
 						End If
 					Next
@@ -1552,6 +1553,8 @@ Public Class FRAMEWORK
 			db.Close()
 			Return tmpList
 		Catch ex As Exception
+			If rs IsNot Nothing Then rs.Close()
+			If db IsNot Nothing Then db.Close()
 			MsgBox(ex.Message)
 		End Try
 	End Function
@@ -1560,11 +1563,12 @@ Public Class FRAMEWORK
 	''' returns 0.
 	''' </summary>
 	Private Function getBreakDayCount(ByVal dbname As String, ByVal ID As Long) As Integer
+		Dim db As DAO.Database = Nothing
 		Try
 			Dim dbe As New DAO.DBEngine
 			Dim rs As DAO.Recordset
 			Dim tmpAnzahl As Integer = 0
-			Dim db As DAO.Database = dbe.OpenDatabase(dbname)
+			db = dbe.OpenDatabase(dbname)
 			rs = db.OpenRecordset("select * from unterbrechungen WHERE PatientID=" & ID)
 			If rs.EOF Then
 				tmpAnzahl = 0
@@ -1578,6 +1582,7 @@ Public Class FRAMEWORK
 			db.Close()
 			Return tmpAnzahl
 		Catch ex As Exception
+			If db IsNot Nothing Then db.Close()
 			MsgBox(ex.Message)
 		End Try
 	End Function
@@ -2585,6 +2590,7 @@ Public Class FRAMEWORK
 
 
 		myForm.ShowDialog()
+		myForm.Dispose()
 
 		Return RetVal
 	End Function
