@@ -1468,6 +1468,12 @@ Public NotInheritable Class MarkdownViewer
             ' Three-digit hex is expanded to six digits before conversion: "#abc" becomes
             ' "#aabbcc".
             cssValue = "#" & New String(cssValue(1), 2) & New String(cssValue(2), 2) & New String(cssValue(3), 2)
+        ElseIf Regex.IsMatch(cssValue, "^#[0-9A-Fa-f]{4}$") Then
+            ' CSS puts alpha last, the converter expects it first: "#abcd" becomes "#ddaabbcc".
+            cssValue = "#" & New String(cssValue(4), 2) & New String(cssValue(1), 2) & New String(cssValue(2), 2) & New String(cssValue(3), 2)
+        ElseIf Regex.IsMatch(cssValue, "^#[0-9A-Fa-f]{8}$") Then
+            ' "#rrggbbaa" is reordered to "#aarrggbb".
+            cssValue = "#" & cssValue.Substring(7, 2) & cssValue.Substring(1, 6)
         End If
 
         Try
