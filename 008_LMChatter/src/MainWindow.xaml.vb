@@ -189,7 +189,7 @@ Public Partial Class MainWindow
         If String.IsNullOrEmpty(update.Text) AndAlso Not String.IsNullOrEmpty(update.ReasoningText) Then
             StatusText.Text = $"Reasoning von {model.DisplayName}: {update.ReasoningText.Length:N0} Zeichen verarbeitet"
         Else
-            StatusText.Text = $"Live-Antwort von {model.DisplayName}: {Math.Max(0, update.Text.Length):N0} Zeichen empfangen"
+            StatusText.Text = $"Live-Antwort von {model.DisplayName}: {Math.Max(0, If(update.Text, String.Empty).Length):N0} Zeichen empfangen"
         End If
 
         If nearBottom Then
@@ -1513,6 +1513,13 @@ Public Partial Class MainWindow
     ''' </summary>
     Private Sub MainWindow_Closing(sender As Object, e As CancelEventArgs)
         _requestCancellation?.Cancel()
+        ' While a request runs, the last turn is the unanswered prompt. It is taken out of the
+        ' context before saving, as the cancellation handler would do.
+        If _isBusy AndAlso _turns.Count > 0 Then
+            Dim pendingMessage = _messages.LastOrDefault(Function(message) message.IsInContext AndAlso message.Role = ChatRole.User)
+            If pendingMessage IsNot Nothing Then pendingMessage.IsInContext = False
+            _turns.RemoveAt(_turns.Count - 1)
+        End If
         SaveCurrentChatHistory(silent:=True)
         Dim currentModel = SelectedModel
         If currentModel IsNot Nothing Then WindowSettingsService.SaveLastModelSection(currentModel.SectionName)
