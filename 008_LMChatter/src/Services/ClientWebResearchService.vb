@@ -100,6 +100,10 @@ Public NotInheritable Class ClientWebResearchService
                 Continue Do
             Catch ex As IO.IOException
                 Continue Do
+            Catch ex As Net.Sockets.SocketException
+                Continue Do
+            Catch ex As OperationCanceledException When Not cancellationToken.IsCancellationRequested
+                Continue Do
             End Try
             ' Pages with under 80 characters of readable text are dropped and do not count toward
             ' the page limit.
@@ -189,7 +193,7 @@ Public NotInheritable Class ClientWebResearchService
         ' Terms are lowercase runs of four or more letters or digits, at most 24 distinct ones.
         Dim terms = Regex.Matches((If(prompt, String.Empty)).ToLowerInvariant(), "[\p{L}\p{Nd}]{4,}").Cast(Of Match).Select(Function(item) item.Value).Distinct().Take(24).ToList()
 
-        For Each found As Match In Regex.Matches(page.Html, "<a\b[^>]*href\s*=\s*[""'](?<url>[^""'#]+)[""'][^>]*>(?<label>.*?)</a>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        For Each found As Match In Regex.Matches(page.Html, "<a\b[^>]*href\s*=\s*[""'](?<url>[^""'#]+)(?:#[^""']*)?[""'][^>]*>(?<label>.*?)</a>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim target As Uri = Nothing
             Dim raw = Net.WebUtility.HtmlDecode(found.Groups("url").Value.Trim())
             If Uri.TryCreate(page.Url, raw, target) AndAlso IsHttpUri(target) Then
