@@ -111,6 +111,9 @@ Public Class LMChatterTests
     <InlineData("{""a"": [1, 2]}", ".json", Nothing)>
     <InlineData("Imports System" & vbLf & "Module M" & vbLf & "End Module", ".vb", Nothing)>
     <InlineData("Nur ein Satz.", ".txt", Nothing)>
+    <InlineData("```vb" & vbLf & "Dim a = 1" & vbLf & "```" & vbLf & "Dann:" & vbLf & "```py" & vbLf & "a = 1" & vbLf & "```", ".md", Nothing)>
+    <InlineData("# Pfad setzen" & vbLf & "import os" & vbLf & "print(os.sep)", ".py", Nothing)>
+    <InlineData("public class Demo" & vbLf & "{" & vbLf & "}", ".cs", Nothing)>
     Public Sub SaveDetectsCodeAndMarkdownAnswers(answer As String, extension As String, savedContent As String)
         Dim detected = ContentSaveService.DetectResponse(answer)
         Assert.Equal(extension, detected.Extension)

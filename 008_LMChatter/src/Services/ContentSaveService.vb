@@ -16,7 +16,7 @@ Namespace Services
     Public NotInheritable Class ContentSaveService
 
         Private Shared ReadOnly SingleCodeFencePattern As Regex =
-            New Regex("^\s*```(?<language>[^`\r\n]*)[ \t]*\r?\n(?<code>[\s\S]*?)\r?\n```[ \t]*\s*$",
+            New Regex("^\s*```(?<language>[^`\r\n]*)[ \t]*\r?\n(?<code>(?:(?!\n```)[\s\S])*?)\r?\n```[ \t]*\s*$",
                       RegexOptions.Compiled)
 
         Private Sub New()
@@ -45,7 +45,9 @@ Namespace Services
                 Return CreateResult(source, ".json", "JSON-Datei")
             End If
 
-            If LooksLikeMarkdown(source) Then
+            If LooksLikeMarkdown(source) AndAlso
+               (DetectUnfencedCode(source) Is Nothing OrElse
+                LooksLikeMarkdown(Regex.Replace(source, "(?m)^#.*$", String.Empty))) Then
                 Return CreateResult(source, ".md", "Markdown-Datei")
             End If
 
@@ -117,7 +119,7 @@ Namespace Services
         End Function
 
         Private Shared Function DetectUnfencedCode(source As String) As DetectedSaveContent
-            If Regex.IsMatch(source, "(?im)^\s*(?:Imports\s+[A-Za-z]|(?:Public|Private|Friend)?\s*(?:Sub|Function|Class)\b)|\bEnd\s+(?:Sub|Function|Class)\b") Then
+            If Regex.IsMatch(source, "(?m)^\s*(?:Imports\s+[A-Za-z]|(?:Public|Private|Friend)?\s*(?:Sub|Function|Class)\b)|\bEnd\s+(?:Sub|Function|Class)\b") Then
                 Return CreateResult(source, ".vb", "VB.NET-Datei")
             End If
 
