@@ -2024,13 +2024,17 @@ Namespace Services
 
             ' ReadLineAsync besitzt keine Cancel-Überladung; das Warten wird deshalb
             ' über eine Abbruch-Task beendet.
-            Dim cancellationTask = Task.Delay(Timeout.Infinite, cancellationToken)
-            ' Task.WhenAny returns the first finished task without throwing. A cancelled delay
-            ' therefore has to be turned into an exception explicitly on the next line.
-            Dim completed = Await Task.WhenAny(readTask, cancellationTask).ConfigureAwait(False)
-            ' If the read finished first, awaiting it returns the line or rethrows its IO error.
-            ' SendStreamingAsync wraps that error as an interrupted stream.
-            If Not ReferenceEquals(completed, readTask) Then cancellationToken.ThrowIfCancellationRequested()
+            Using delayCts As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken)
+                Dim cancellationTask = Task.Delay(Timeout.Infinite, delayCts.Token)
+                ' Task.WhenAny returns the first finished task without throwing. A cancelled delay
+                ' therefore has to be turned into an exception explicitly below.
+                Dim completed = Await Task.WhenAny(readTask, cancellationTask).ConfigureAwait(False)
+                ' Ends the delay for this line, so neither it nor its registration outlives the read.
+                delayCts.Cancel()
+                ' If the read finished first, awaiting it returns the line or rethrows its IO error.
+                ' SendStreamingAsync wraps that error as an interrupted stream.
+                If Not ReferenceEquals(completed, readTask) Then cancellationToken.ThrowIfCancellationRequested()
+            End Using
             Return Await readTask.ConfigureAwait(False)
         End Function
 
