@@ -251,6 +251,16 @@ Public Class TalmevioTests
                End Function)
         Run("FORMS_LIST_SHOW", "Auswahl", "0", "1")
         Assert.Equal("0", variables.Value("MCFORM.LIST_RESULT_COUNT"))
+
+        ' Without a limit, every entry ticked beforehand stays ticked.
+        Run("FORMS_LIST_ADD", "Q", "q", "1")
+        Run("FORMS_LIST_ADD", "R", "r", "1")
+        Answer(Function(dialog)
+                   ClickOk(dialog)
+                   Return True
+               End Function)
+        Run("FORMS_LIST_SHOW", "Auswahl", "0", "1")
+        Assert.Equal({"2", "Q", "R"}, Values("MCFORM.LIST_RESULT", "_COUNT", "1", "2"))
     End Sub
 
     <Fact>

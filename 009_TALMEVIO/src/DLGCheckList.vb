@@ -59,7 +59,7 @@ Public Class DLGCheckList
         currentlychecked = CheckedListBox1.CheckedItems.Count
 
 
-        If MaxChecked = 0 Then MaxChecked = CheckedListBox1.Items.Count
+        If MaxChecked = 0 AndAlso LoadLST Then MaxChecked = CheckedListBox1.Items.Count
 
         If e.NewValue = CheckState.Checked Then
             currentlychecked += 1
@@ -95,12 +95,16 @@ Public Class DLGCheckList
         path.AddArc(viewRect.X, viewRect.Bottom - tl, tl, tl, 90, 90)
         path.CloseFigure()
 
+        Dim oldRegion As Region = Me.Region
         Me.Region = New Region(path)
+        If oldRegion IsNot Nothing Then oldRegion.Dispose()
 
         ' Rahmen zeichnen
         Dim borderpen As Pen = New Pen(DLGFrameBackcolor, 4)
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
         e.Graphics.DrawPath(borderpen, path)
+        borderpen.Dispose()
+        path.Dispose()
 
     End Sub
 
