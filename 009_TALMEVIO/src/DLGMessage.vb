@@ -98,6 +98,8 @@ Public Class DLGMessage
         Dim borderpen As Pen = New Pen(DLGFrameBackcolor, 4)
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
         e.Graphics.DrawPath(borderpen, path)
+        borderpen.Dispose()
+        path.Dispose()
 
     End Sub
 
