@@ -47,6 +47,8 @@ Public Class DLGProcessFRM
 
         ' border zeichnen
         e.Graphics.DrawPath(borderPen, path)
+        borderPen.Dispose()
+        path.Dispose()
 
     End Sub
 
