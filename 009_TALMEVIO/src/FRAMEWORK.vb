@@ -88,6 +88,7 @@ Public Class FRAMEWORK
                         MCMessage.CenterTextInRichTextBox()
                     End If
                     MCMessage.ShowDialog()
+                    MCMessage.Dispose()
 
                 Case "FORMS_COLORS"
                     ' This command only stores the five colours in the host's variables. They take
@@ -280,6 +281,7 @@ Public Class FRAMEWORK
                             ' entry 1. This line is skipped when the count was already 0 or when
                             ' an exception occurred, because of the empty Catch below.
                             MCVarObj.Value("MCFORM.MENU_COUNT") = "0"
+                            menu.Dispose()
                         End If
                     Catch ex As Exception
 
