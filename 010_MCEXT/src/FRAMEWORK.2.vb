@@ -251,11 +251,10 @@ Partial Class FRAMEWORK
                         ' Ordinal comparison, so the culture cannot affect the match on the
                         ' two-character separator.
                         If retString.EndsWith(", ", StringComparison.Ordinal) Then retString = retString.Substring(0, retString.Length - 2)
-                        ' ParamList(9) is read without a length check. With fewer than ten
-                        ' parameters, or a value CBool cannot convert, the exception is caught
-                        ' below, no Return runs, and the call yields Nothing instead of the day
-                        ' list.
-                        If (ParamList(9) IsNot Nothing) AndAlso CBool(ParamList(9)) Then
+                        ' ParamList(9) is optional. With a value CBool cannot convert, the
+                        ' exception is caught below, no Return runs, and the call yields Nothing
+                        ' instead of the day list.
+                        If ParamList.Length > 9 AndAlso (ParamList(9) IsNot Nothing) AndAlso CBool(ParamList(9)) Then
                             ' Removing every comma turns "a, b, c" into "a b c", so GetListeKW
                             ' receives the dates separated by single spaces.
                             retString = Replace(retString, ",", "")
@@ -334,7 +333,7 @@ Partial Class FRAMEWORK
                     ' -------------------------------------------------------------------------
                     Try
                         ' Same contract as GETORDERDAYS: a failed conversion or call leaves the
-                        ' list empty, and ParamList(9) must be present.
+                        ' list empty, and ParamList(9) is optional.
                         retList = getAmbOrderDaysXML(
                                            CLng(ParamList(0)),
                                            CDate(ParamList(1)),
@@ -356,7 +355,7 @@ Partial Class FRAMEWORK
 
                         ' With the flag set, the comma-free, space-separated list is converted by
                         ' GetListeKW, exactly as for GETORDERDAYS.
-                        If (ParamList(9) IsNot Nothing) AndAlso CBool(ParamList(9)) Then
+                        If ParamList.Length > 9 AndAlso (ParamList(9) IsNot Nothing) AndAlso CBool(ParamList(9)) Then
                             retString = Replace(retString, ",", "")
                             retString = GetListeKW(retString, True)
                         End If
@@ -423,10 +422,9 @@ Partial Class FRAMEWORK
                     Dim hinweistext As String = If(ParamList.Length > 2 AndAlso Not String.IsNullOrWhiteSpace(ParamList(2)), ParamList(2), "")
                     Dim schriftGroesse As Integer = 12
                     If ParamList.Length > 3 AndAlso Not String.IsNullOrWhiteSpace(ParamList(3)) Then
-                        ' A value that is present but does not parse (for example "large") sets
-                        ' the size to 0, not 12, because Integer.TryParse writes 0 on failure.
-                        ' Only a missing or blank parameter keeps 12.
-                        Integer.TryParse(ParamList(3), schriftGroesse)
+                        ' A value that is present but does not parse (for example "large") keeps
+                        ' the size at 12, just as a missing or blank parameter does.
+                        If Not Integer.TryParse(ParamList(3), schriftGroesse) Then schriftGroesse = 12
                     End If
                     Dim hintergrundFarbe As String = If(ParamList.Length > 4 AndAlso Not String.IsNullOrWhiteSpace(ParamList(4)), ParamList(4), "")
                     Dim schriftFarbe As String = If(ParamList.Length > 5 AndAlso Not String.IsNullOrWhiteSpace(ParamList(5)), ParamList(5), "")
