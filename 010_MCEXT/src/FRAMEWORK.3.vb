@@ -239,7 +239,7 @@ Partial Public Class FRAMEWORK
         ' Nothing.
         Select Case Feiertag
             Case "1 "
-                Return "ftNeujahr"
+                Return "NewYearsDay"
             Case "2 "
                 Return "ftErscheinungsfest"
             Case "3 "
@@ -297,7 +297,7 @@ Partial Public Class FRAMEWORK
             Case feiertage.ftMariaeHimmelfahrt 'Mariä Himmelfahrt       (BY, SL)
                 Return (Bundesland And (Bundeslaender.blBayern + Bundeslaender.blSaarland)) = Bundesland
             Case feiertage.ftReformationstag
-                Return (Bundesland And (Bundeslaender.blBrandenburg + Bundeslaender.blMecklenburgVorpommern + Bundeslaender.blSachsen + Bundeslaender.blSachsenAnhalt + Bundeslaender.blThueringen)) = Bundesland
+                Return (Bundesland And (Bundeslaender.blBrandenburg + Bundeslaender.blBremen + Bundeslaender.blHamburg + Bundeslaender.blMecklenburgVorpommern + Bundeslaender.blNiedersachsen + Bundeslaender.blSachsen + Bundeslaender.blSachsenAnhalt + Bundeslaender.blSchleswigHolstein + Bundeslaender.blThueringen)) = Bundesland
             Case feiertage.ftAllerheiligen
                 Return (Bundesland And (Bundeslaender.blBadenWuerttemberg + Bundeslaender.blBayern + Bundeslaender.blNordrheinWestfalen + Bundeslaender.blRheinlandPfalz + Bundeslaender.blSaarland)) = Bundesland
             Case feiertage.ftBussUndBettag 'Buß- und Bettag
