@@ -250,6 +250,7 @@ Partial Public Class FRAMEWORK
         _frm.Controls.Add(layout)
 
         Dim lblTitle As Label = Nothing
+        Dim titleFont As Font = Nothing
         If _Titel <> "" Then
             Dim l As New Label()
             l.Text = _Titel
@@ -259,7 +260,8 @@ Partial Public Class FRAMEWORK
             lblTitle = l
 
             'Label-Text fett setzen (zentral)
-            lblTitle.Font = New Font(lblTitle.Font, FontStyle.Bold)
+            titleFont = New Font(lblTitle.Font, FontStyle.Bold)
+            lblTitle.Font = titleFont
 
             layout.Controls.Add(lblTitle, 0, 0)
 
@@ -560,6 +562,7 @@ Partial Public Class FRAMEWORK
                         Dim currentColIndex As Integer = _dgv.CurrentCell.ColumnIndex
                         _dgv.CurrentCell = _dgv.Rows(cur).Cells(currentColIndex)
                 End Select
+                e.SuppressKeyPress = True
             End If
         End Sub
 
@@ -682,7 +685,12 @@ Partial Public Class FRAMEWORK
 
         ' Blocks until a button handler or the user closes the form; _result is set before Close,
         ' so it is final here.
-        _frm.ShowDialog()
+        Try
+            _frm.ShowDialog()
+        Finally
+            _frm.Dispose()
+            If titleFont IsNot Nothing Then titleFont.Dispose()
+        End Try
 
         Return _result
 
