@@ -494,6 +494,7 @@ Partial Public Class FRAMEWORK
 
         ' --- Dialog anzeigen (modal) ---
         dialog.ShowDialog()
+        dialog.Dispose()
 
         ' --- Rückgabe ---
         Return res
@@ -824,6 +825,7 @@ Partial Public Class FRAMEWORK
 
         ' --- Dialog anzeigen (modal) ---
         dialog.ShowDialog()
+        dialog.Dispose()
 
         ' Only OK sets res, so every other way of closing returns "".
         Return res
