@@ -226,7 +226,11 @@ Partial Public Class FRAMEWORK
         RundeEcken(myCallback.ParentForm, 10)
         ' ShowDialog blocks until the form closes. _result starts as "", so any close without OK
         ' returns "".
-        myCallback.ParentForm.ShowDialog()
+        Try
+            myCallback.ParentForm.ShowDialog()
+        Finally
+            myCallback.ParentForm.Dispose()
+        End Try
 
         SHOW_DLGTEXT = myCallback._result
 
