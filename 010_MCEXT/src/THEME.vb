@@ -385,6 +385,7 @@ Module THEME
                 End If
             Next
         Next
+        source.Dispose()
         Return result
     End Function
 #End Region
