@@ -183,8 +183,8 @@ Module ReadINIAndRegMod
         'speichern der Fenstergröße und Position
         Try
 
-            ' Maximized bounds are not saved, so the last normal bounds remain for the next load.
-            If Myform.WindowState <> FormWindowState.Maximized Then
+            ' Maximized and minimized bounds are not saved, so the last normal bounds remain for the next load.
+            If Myform.WindowState = FormWindowState.Normal Then
                 My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\WELDENOR SOFTWARE\" & ProduktName & "\POS", "TOP", Myform.Top)
                 My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\WELDENOR SOFTWARE\" & ProduktName & "\POS", "LEFT", Myform.Left)
                 My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\WELDENOR SOFTWARE\" & ProduktName & "\POS", "WIDTH", Myform.Width)
