@@ -78,6 +78,8 @@ Public Class ObnolorTests
         Assert.Equal("0", Run("GETDAUER", "7", "01.11.2024", "01.11.2024", "True", "False", "False", "True", "by", "False", ""))
         Assert.Equal("1", Run("GETDAUER", "7", "01.11.2024", "01.11.2024", "True", "False", "False", "True", "be", "False", ""))
         Assert.Equal("0", Run("GETDAUER", "7", "20.11.2024", "20.11.2024", "True", "False", "False", "True", "sn", "False", ""))
+        ' Reformationstag (31.10.2024) in Niedersachsen since 2018, not in Bayern.
+        Assert.Equal("0", Run("GETDAUER", "7", "31.10.2024", "31.10.2024", "True", "False", "False", "True", "ni", "False", ""))
         Assert.Equal("1", Run("GETDAUER", "7", "20.11.2024", "20.11.2024", "True", "False", "False", "True", "by", "False", ""))
     End Sub
 
@@ -97,6 +99,9 @@ Public Class ObnolorTests
         Assert.Equal("05.04.2024", Run("GETENTDATUM", "28.03.2024", "3", "True", "True", "True", "True", "by", "7", db))
         Assert.Equal("01.03.2024, 06.03.2024, 07.03.2024, 08.03.2024",
                      Run("GETORDERDAYS", "7", "01.03.2024", "08.03.2024", "True", "True", "True", "True", "by", db, "False"))
+        ' Without the week flag, and by the ambulant day list, the interruptions are left out too.
+        Assert.Equal("01.03.2024, 06.03.2024, 07.03.2024, 08.03.2024",
+                     Run("GETAMBORDERDAYSXML", "7", "01.03.2024", "08.03.2024", "True", "True", "True", "True", "by", db))
         Assert.Equal("04.03.2024, 05.03.2024", Run("GETBREAKDAYS", db, "7", "False"))
         Assert.Equal("2", Run("GETBREAKDAYCOUNT", db, "7"))
         Assert.Equal("1", Run("GETBREAKDAYCOUNT", db, "8"))

@@ -97,7 +97,7 @@ Public Class FRAMEWORK
 
 						' The flag is converted from text, so "True" and "False" work. Removing
 						' the commas leaves space-separated dates for GetListeKW.
-						If Not ParamList(9) Is Nothing Then
+						If ParamList.Length > 9 AndAlso Not ParamList(9) Is Nothing Then
 							If ParamList(9) Then
 								tmpResult = Replace(tmpResult, ",", "")
 								tmpResult = GetListeKW(tmpResult, True)
@@ -153,7 +153,7 @@ Public Class FRAMEWORK
 						Next
 						If tmpResult.Substring(tmpResult.Length - 2) = ", " Then tmpResult = tmpResult.Substring(0, tmpResult.Length - 2)
 
-						If Not ParamList(9) Is Nothing Then
+						If ParamList.Length > 9 AndAlso Not ParamList(9) Is Nothing Then
 							If ParamList(9) Then
 								tmpResult = Replace(tmpResult, ",", "")
 								tmpResult = GetListeKW(tmpResult, True)
@@ -777,7 +777,7 @@ Public Class FRAMEWORK
 				Case feiertage.ftMariaeHimmelfahrt
 					IstFeiertagIn = (Bundesland And 2050) = Bundesland
 				Case feiertage.ftReformationstag
-					IstFeiertagIn = (Bundesland And 45192) = Bundesland
+					IstFeiertagIn = (Bundesland And 61880) = Bundesland
 				Case feiertage.ftAllerheiligen
 					IstFeiertagIn = (Bundesland And 3587) = Bundesland
 				Case feiertage.ftBussUndBettag
@@ -1394,7 +1394,7 @@ Public Class FRAMEWORK
 			End If
 			Return tmpList
 		Catch ex As Exception
-			db.Close()
+			If db IsNot Nothing Then db.Close()
 			MsgBox("GetOrderDays benötigt in jedem Fall ein gültiges Start- und Entdatum. " & ex.Message, MsgBoxStyle.Information)
 		End Try
 	End Function
