@@ -261,14 +261,13 @@ Partial Public Class FRAMEWORK
             End If
             Return tmpList
         Catch ex As Exception
-            db.Close()
+            If db IsNot Nothing Then db.Close()
             MsgBox("GetOrderDays benötigt in jedem Fall ein gültiges Start- und Entdatum. " & ex.Message, MsgBoxStyle.Information)
         End Try
     End Function
     ''' <summary>
     ''' Takes the same inputs as getOrderDays. Its days come from getDatumVonBis, whose copy for this
-    ''' function (getDatumVonBisAmbXML in OBNOLOR) holds the same rules; the interruption dates are
-    ''' read but, as in OBNOLOR, not removed.
+    ''' function (getDatumVonBisAmbXML in OBNOLOR) holds the same rules.
     ''' </summary>
     Private Function getAmbOrderDaysXML(ByVal PatientID As Long,
                                         ByVal aufDatum As Date,
@@ -301,6 +300,7 @@ Partial Public Class FRAMEWORK
                 While rs.EOF = False
                     For Each p In tmpList
                         If CDate(rs("datum").Value.ToString) = CDate(p.datum) Then
+                            tmpList.Remove(p)
                             Exit For
                         End If
                     Next
@@ -311,7 +311,7 @@ Partial Public Class FRAMEWORK
             End If
             Return tmpList
         Catch ex As Exception
-            db.Close()
+            If db IsNot Nothing Then db.Close()
             MsgBox("GetOrderDays benötigt in jedem Fall ein gültiges Start- und Entdatum. " & ex.Message, MsgBoxStyle.Information)
         End Try
     End Function
@@ -405,6 +405,8 @@ Partial Public Class FRAMEWORK
             db.Close()
             Return tmpList
         Catch ex As Exception
+            If rs IsNot Nothing Then rs.Close()
+            If db IsNot Nothing Then db.Close()
             MsgBox(ex.Message)
         End Try
     End Function

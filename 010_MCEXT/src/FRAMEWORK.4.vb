@@ -15,9 +15,9 @@ Partial Public Class FRAMEWORK
     Private Function getBreakDayCount(ByVal dbname As String, ByVal ID As Long) As Integer
 
         Dim lRet As Integer
+        Dim db As DAO.Database = Nothing
         Try
 
-            Dim db As DAO.Database
             Dim DBEngine As New DAO.DBEngine
             Dim rs As DAO.Recordset
             Dim sql As String
@@ -49,7 +49,7 @@ Partial Public Class FRAMEWORK
 
             lRet = tmpBreakDay
         Catch ex As Exception
-
+            If db IsNot Nothing Then db.Close()
             MsgBox(ex.Message)
             GoTo funcExit
 

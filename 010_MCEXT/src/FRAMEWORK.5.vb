@@ -374,6 +374,7 @@ Partial Public Class FRAMEWORK
         ' and again on Shown so the clipping matches the final size.
         Call RundeEcken(MY_form, 10)
         MY_form.ShowDialog()
+        MY_form.Dispose()
 
         Return selection
     End Function
