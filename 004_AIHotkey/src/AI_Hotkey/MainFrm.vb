@@ -984,7 +984,7 @@ Public Class MainFrm
                         answerView.Label1.Visible = request.CopyToClipboard
                         answerView.Show()
                     ElseIf request.CopyToClipboard AndAlso request.DirectToApp Then
-                        KeyboardSim.TapKey(86, New Byte() {17}, 10)
+                        KeyboardSim.TapKey(KeyboardSim.VK_V, New Byte() {KeyboardSim.VK_CONTROL}, 10)
                     End If
                 Catch ex As Exception
                     WriteStartupFailure(ex)
@@ -1039,14 +1039,14 @@ Public Class MainFrm
         Select Case Type
 
             ' Nur Korrigieren
-            Case 1
+            Case HOTKEY_ID_KORR
                 ROLE_HOTKEY = AIHotkeyMod.ROLE_HOTKEY_ID_KORR
 
                 MINIMSGForm.PictureBox1.Image = My.Resources.Textkorrektur_3D
                 MINIMSGForm.Show()
                 MINIMSGForm.Refresh()
 
-            Case 2
+            Case HOTKEY_ID_VERB
 
                 ' Verbessern mit Unterverzweigung
                 Select Case Temperatur
@@ -1072,7 +1072,7 @@ Public Class MainFrm
 
                 End Try
 
-            Case 3
+            Case HOTKEY_ID_LANG
                 ROLE_HOTKEY = AIHotkeyMod.ROLE_HOTKEY_ID_LANG
                 Try
                     MINIMSGForm.PictureBox1.Image = My.Resources.Uebersetzung_3D_Animiert
@@ -1082,7 +1082,7 @@ Public Class MainFrm
 
                 End Try
 
-            Case 4
+            Case HOTKEY_ID_LANG2
                 ROLE_HOTKEY = AIHotkeyMod.ROLE_HOTKEY_ID_LANG2
                 Try
                     MINIMSGForm.PictureBox1.Image = My.Resources.Uebersetzung_3D_Animiert
@@ -1092,7 +1092,7 @@ Public Class MainFrm
 
                 End Try
 
-            Case 5
+            Case HOTKEY_ID_QUEUE
 
                 ROLE_HOTKEY = ExtRole
                 Try
@@ -1137,7 +1137,7 @@ Public Class MainFrm
         Try
             Select Case Type
 
-                Case 5
+                Case HOTKEY_ID_QUEUE
                     If SETAutoClipboard Then
                         Clipboard.Clear()
                         Clipboard.SetText(answerText)
@@ -1156,7 +1156,7 @@ Public Class MainFrm
                     Else
 
                         If SETAutoClipboard AndAlso _queueDirektToApp Then
-                            KeyboardSim.TapKey(86, New Byte() {17}, 10)
+                            KeyboardSim.TapKey(KeyboardSim.VK_V, New Byte() {KeyboardSim.VK_CONTROL}, 10)
                         End If
 
 
@@ -1184,7 +1184,7 @@ Public Class MainFrm
 
                     Else
                         If AIHotkeyMod.AutoClipboard AndAlso AIHotkeyMod.DirektToApp Then
-                            KeyboardSim.TapKey(86, New Byte() {17}, 10)
+                            KeyboardSim.TapKey(KeyboardSim.VK_V, New Byte() {KeyboardSim.VK_CONTROL}, 10)
                         End If
                     End If
             End Select
