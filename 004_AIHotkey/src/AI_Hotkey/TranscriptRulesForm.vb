@@ -284,8 +284,7 @@ Public Class TranscriptRulesForm
             ' Ein neu angelegter Textbaustein benötigt vollständige Präfixe, weil der Bausteinname
             ' erst nach dem Präfix gesprochen wird.
             Dim defaultTrigger = If(selectTextBlock, "Einfügen Textbaustein;Textbaustein;Insert Textbaustein", IO.Path.GetFileNameWithoutExtension(fullScriptPath))
-            Dim addedRow = RulesGrid.Rows(RulesGrid.Rows.Add(True, actionText, defaultTrigger, targetPath, String.Empty, False, "0"))
-            targetRow = addedRow
+            targetRow = RulesGrid.Rows(RulesGrid.Rows.Add(True, actionText, defaultTrigger, targetPath, String.Empty, False, "0"))
         End If
 
         If Not String.Equals(Convert.ToString(targetRow.Cells(ActionColumn.Index).Value), actionText, StringComparison.OrdinalIgnoreCase) Then targetRow.Cells(ActionColumn.Index).Value = actionText
@@ -599,9 +598,9 @@ Public Class TranscriptRulesForm
         Try
             If Not RulesGrid.EndEdit() Then Throw New IO.InvalidDataException("Bitte die aktuelle Eingabe zuerst korrigieren.")
             If Not Await CheckSpeechModelAsync() Then Return
-            Using sentence As New SpeechRuleCaptureForm()
-                sentence.Configure(_speechModel, _speechContext.UserIni, _speechContext.Hotkey)
-                If sentence.ShowDialog(Me) = DialogResult.OK Then ApplyRecognizedPhrase(sentence.RecognizedText)
+            Using captureDialog As New SpeechRuleCaptureForm()
+                captureDialog.Configure(_speechModel, _speechContext.UserIni, _speechContext.Hotkey)
+                If captureDialog.ShowDialog(Me) = DialogResult.OK Then ApplyRecognizedPhrase(captureDialog.RecognizedText)
             End Using
         Catch ex As Exception
             TestOutputTextBox.Text = "Sprachaufnahme nicht möglich: " & ex.Message

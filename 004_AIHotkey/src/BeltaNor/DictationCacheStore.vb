@@ -109,10 +109,10 @@ Public NotInheritable Class DictationCacheStore
             RejectReparsePoint(metadataPath)
             Dim temporaryPath As String =
                 Path.Combine(entryDirectory, "m-" & Guid.NewGuid().ToString("N").Substring(0, 16) & ".tmp")
-            Dim publishComplete As Boolean = False
+            Dim temporaryFilePending As Boolean = False
             Try
                 Using stream As New FileStream(temporaryPath, FileMode.CreateNew, FileAccess.Write, FileShare.None)
-                    publishComplete = True
+                    temporaryFilePending = True
                     Dim settings As New XmlWriterSettings With {
                         .Encoding = New UTF8Encoding(False),
                         .Indent = True,
@@ -127,9 +127,9 @@ Public NotInheritable Class DictationCacheStore
                     stream.Flush(True)
                 End Using
                 PublishMetadata(temporaryPath, metadataPath, entryDirectory)
-                publishComplete = False
+                temporaryFilePending = False
             Finally
-                If publishComplete AndAlso File.Exists(temporaryPath) Then File.Delete(temporaryPath)
+                If temporaryFilePending AndAlso File.Exists(temporaryPath) Then File.Delete(temporaryPath)
             End Try
             entry.CreatedUtc = safe.CreatedUtc
             entry.AudioFilePath = audioPath

@@ -23,9 +23,9 @@ Public NotInheritable Class IxdelixScriptRunner
     Public Shared Function ResolveMcPath(configuredMcPath As String) As String
         Dim resolved As String = If(configuredMcPath, String.Empty).Trim.Trim(""""c)
         If resolved.Length = 0 Then
-            Using run As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\WELDENOR SOFTWARE\LOGIN", False)
-                If run IsNot Nothing Then
-                    resolved = Convert.ToString(run.GetValue("LAST_IXDELIX_DATA_APPPATH", String.Empty), CultureInfo.InvariantCulture)
+            Using loginKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\WELDENOR SOFTWARE\LOGIN", False)
+                If loginKey IsNot Nothing Then
+                    resolved = Convert.ToString(loginKey.GetValue("LAST_IXDELIX_DATA_APPPATH", String.Empty), CultureInfo.InvariantCulture)
                 End If
             End Using
         End If

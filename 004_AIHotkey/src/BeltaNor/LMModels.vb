@@ -184,10 +184,10 @@ Namespace BeltaNor
             Dim normalizedReference = reference.Trim()
 
             ' Exakter Treffer über den SectionName hat Vorrang
-            Dim exactRealMap = Models.Where(Function(model) model.SectionName.Equals(normalizedReference, StringComparison.OrdinalIgnoreCase)).Take(2).ToList()
-            If exactRealMap.Count > 0 Then
-                Return If(exactRealMap.Count = 1 AndAlso exactRealMap(0).IsAvailable AndAlso exactRealMap(0).IsTranscription,
-                         exactRealMap(0), Nothing)
+            Dim exactSectionMatches = Models.Where(Function(model) model.SectionName.Equals(normalizedReference, StringComparison.OrdinalIgnoreCase)).Take(2).ToList()
+            If exactSectionMatches.Count > 0 Then
+                Return If(exactSectionMatches.Count = 1 AndAlso exactSectionMatches(0).IsAvailable AndAlso exactSectionMatches(0).IsTranscription,
+                         exactSectionMatches(0), Nothing)
             End If
 
             ' Nur Suche nach DisplayName oder ModelId, nicht SectionName mit beliebigen Namen
