@@ -545,14 +545,12 @@ Module KeyboardSim
             .ExtraInfo = UIntPtr.Zero
         }
 
-        Dim unicodeInput As New INPUT() With {
+        Return New INPUT() With {
             .InputType = INPUT_KEYBOARD,
             .Data = New INPUTUNION() With {
                 .Keyboard = keyboardInput
             }
         }
-
-        Return unicodeInput
     End Function
 
     ''' <summary>

@@ -166,7 +166,7 @@ Public Class TranscriptMain
         _recordingVirtualKey = CInt(hotkey.VirtualKeyCode)
         ' &H43 with MOD_CONTROL is Ctrl+C. Prompt mode then cannot copy the selection, and
         ' ToggleAufnahme refuses to start a prompt.
-        _recordingHotkeyUsesCopy = hotkey.VirtualKeyCode = &H43UI AndAlso hotkey.RegisterModifiers = MOD_CONTROL
+        _recordingHotkeyUsesCopy = hotkey.VirtualKeyCode = KeyboardSim.VK_C AndAlso hotkey.RegisterModifiers = MOD_CONTROL
 
         Dim toggleRegistered = RegisterHotKey(handle, HOTKEY_ID_TOGGLE, hotkey.RegisterModifiers, hotkey.VirtualKeyCode)
         ' The prompt hotkey is the recording key with Shift added.
@@ -619,17 +619,17 @@ Public Class TranscriptMain
         End If
 
         If m.Msg = CUSTOM_MESSAGE Then
-            Dim firstKey = m.WParam.ToInt32()
+            Dim commandCode = m.WParam.ToInt32()
             Dim pressedVirtualKey = m.LParam.ToInt32()
             ' WParam carries the command code: 1000 starts or stops a dictation and 2000 starts or
             ' stops a prompt recording. LParam carries the pressed virtual key, which is only
             ' passed on when it lies in 1..255 and is 0 otherwise.
-            If (firstKey = 1000 OrElse firstKey = 2000) AndAlso
+            If (commandCode = 1000 OrElse commandCode = 2000) AndAlso
                     (_preparingRecording OrElse _stoppingRecording OrElse _closingRecording) Then
                 Return
             End If
 
-            Select Case firstKey
+            Select Case commandCode
                 Case 1000
                     FreePromptMode = False
                     ToggleAufnahme()
@@ -1034,7 +1034,7 @@ Public Class TranscriptMain
                     Clipboard.SetText(scriptResult.Text)
                     ' Ctrl+V (V = &H56 with Control = &H11) pastes the clipboard into the active
                     ' application.
-                    KeyboardSim.TapKey(&H56, {&H11}, 10)
+                    KeyboardSim.TapKey(KeyboardSim.VK_V, {KeyboardSim.VK_CONTROL}, 10)
                 End If
                 currentStage = TranscriptProcessingStage.ConfirmationSound
                 If CMDISPlayerInit Then CMDplayer.Play()
@@ -1160,11 +1160,11 @@ Public Class TranscriptMain
                 currentStage = TranscriptProcessingStage.TextInsertion
                 Clipboard.Clear()
                 Clipboard.SetText(result)
-                KeyboardSim.TapKey(&H56, {&H11}, 10)
+                KeyboardSim.TapKey(KeyboardSim.VK_V, {KeyboardSim.VK_CONTROL}, 10)
                 If FreeAnf AndAlso Not formattingOnlyResult Then
                     ' Only prompt answers get the follow-up Ctrl+Shift+Up (&H26 with Control and
                     ' Shift) after the paste.
-                    KeyboardSim.TapKey(&H26, {&H11, &H10}, 10)
+                    KeyboardSim.TapKey(KeyboardSim.VK_UP, {KeyboardSim.VK_CONTROL, KeyboardSim.VK_SHIFT}, 10)
                 End If
             End If
             Try
@@ -1285,9 +1285,9 @@ Public Class TranscriptMain
         Dim returnregister As String
         Try
             If InStr(Result, "{") Then
-                Dim Keyword = InStr(Result, "{")
-                Dim firsttoken = Result.Substring(0, Keyword - 1)
-                Dim secondtoken = Result.Substring(Keyword)
+                Dim bracePosition = InStr(Result, "{")
+                Dim firsttoken = Result.Substring(0, bracePosition - 1)
+                Dim secondtoken = Result.Substring(bracePosition)
                 If InStrRev(secondtoken, "}") > 0 Then
                     secondtoken = Strings.Left(secondtoken, InStrRev(secondtoken, "}") - 1)
                 End If
