@@ -230,7 +230,7 @@ Partial Public Class AIBarFrm
 
             ' Passed to GetResImageTransParent as opacity percent, so icons are drawn at 80 %
             ' alpha.
-            Dim IconGroesse = 80
+            Dim IconDeckkraft = 80
             ReadConfig()
 
             ' Fensterstil konfigurieren
@@ -245,21 +245,21 @@ Partial Public Class AIBarFrm
             '--- Neuen Hotspot oben links einfügen (Clipboard Win + v) ---
             Location = New Point(200, 200)
             Dim image1 = My.Resources.Clipboard ' Beispiel: ClipBoard.png in den Ressourcen
-            image1 = GetResImageTransParent(image1, IconGroesse)
+            image1 = GetResImageTransParent(image1, IconDeckkraft)
             ' The Action is a no-op for these buttons. Clicks on indexes 0 to 6 are handled by
             ' position in OnMouseUp.
             AddHotspot("Clipboard", "📋", "Windows-Zwischenablageverlauf", Sub() Exit Sub, image1)
 
             Dim image3 = My.Resources.BlockRedMicro
-            image3 = GetResImageTransParent(image3, IconGroesse)
+            image3 = GetResImageTransParent(image3, IconDeckkraft)
             AddHotspot("Record", "", "Aufnahme starten/stoppen – Shift drücken, um Aufgabe zu diktieren!", Sub() Exit Sub, image3)
 
             Dim image4 = My.Resources.Korrektur
-            image4 = GetResImageTransParent(image4, IconGroesse)
+            image4 = GetResImageTransParent(image4, IconDeckkraft)
             AddHotspot("Korrektur", "K", "Text korrigieren", Sub() Exit Sub, image4)
 
             Dim image5 = My.Resources.KIVerbessern
-            image5 = GetResImageTransParent(image5, IconGroesse)
+            image5 = GetResImageTransParent(image5, IconDeckkraft)
             Dim verbessernTooltip = If(ReadBooleanSetting("CHVERBEXT"),
                 "Aufgabe zum markierten Text diktieren (Frage-Aufnahme)",
                 "Text " & Creativity & " verbessern")
@@ -268,11 +268,11 @@ Partial Public Class AIBarFrm
             ' Without a flag resource the image is Nothing, and the hotkey letter is drawn as the
             ' glyph instead.
             Dim image6 = HoleFlaggeFuerSprache(LANGUAGE1)
-            image6 = GetResImageTransParent(image6, IconGroesse)
+            image6 = GetResImageTransParent(image6, IconDeckkraft)
             AddHotspot("Übersetzen1", KEYLANG1, "Übersetze nach " & LANGUAGE1, Sub() Exit Sub, image6)
 
             Dim image7 = HoleFlaggeFuerSprache(LANGUAGE2)
-            image7 = GetResImageTransParent(image7, IconGroesse)
+            image7 = GetResImageTransParent(image7, IconDeckkraft)
             AddHotspot("Übersetzen2", KEYLANG2, "Übersetze nach " & LANGUAGE2, Sub() Exit Sub, image7)
 
             AddHotspot("Info", "", "Aktuelle Sprachbefehle mit ihren Erläuterungen anzeigen", Sub() Exit Sub, My.Resources.ASPILOGNEUKL60)
@@ -725,33 +725,33 @@ Partial Public Class AIBarFrm
             ' translations, 6 Info. Inserting or reordering a hotspot shifts every action.
             Select Case hit
                 Case 0
-                    ' Passes 86 (V) with 91 (left Windows key) as modifier, the same Win+V
+                    ' Passes V with the left Windows key as modifier, the same Win+V
                     ' combination the hotspot's tooltip names.
-                    KeyboardSim.TapKey(86, New Byte() {91}, 20)
+                    KeyboardSim.TapKey(KeyboardSim.VK_V, New Byte() {KeyboardSim.VK_LWIN}, 20)
                 Case 1
                     SendRecordingHotkey()
                 Case 2
                     Dim vkE = KeyboardSim.VkFromLetter(KEYKORREKTUR)
-                    ' First passes 67 (C) with Control (17) so the foreground selection is copied.
-                    ' Then it sends the configured letter with Control and Shift (17, 16).
-                    KeyboardSim.TapKey(67, New Byte() {17}, 10)
-                    KeyboardSim.TapKey(vkE, New Byte() {17, 16}, 10)
+                    ' First passes C with Control so the foreground selection is copied.
+                    ' Then it sends the configured letter with Control and Shift.
+                    KeyboardSim.TapKey(KeyboardSim.VK_C, New Byte() {KeyboardSim.VK_CONTROL}, 10)
+                    KeyboardSim.TapKey(vkE, New Byte() {KeyboardSim.VK_CONTROL, KeyboardSim.VK_SHIFT}, 10)
                 Case 3
                     Dim vkE = KeyboardSim.VkFromLetter(KEYVERBESSERN)
                     ' With CHVERBEXT on, the task is dictated instead of taken from the selection,
                     ' so no copy is sent first.
                     If Not ReadBooleanSetting("CHVERBEXT") Then
-                        KeyboardSim.TapKey(67, New Byte() {17}, 10)
+                        KeyboardSim.TapKey(KeyboardSim.VK_C, New Byte() {KeyboardSim.VK_CONTROL}, 10)
                     End If
-                    KeyboardSim.TapKey(vkE, New Byte() {17, 16}, 10)
+                    KeyboardSim.TapKey(vkE, New Byte() {KeyboardSim.VK_CONTROL, KeyboardSim.VK_SHIFT}, 10)
                 Case 4
                     Dim vkE = KeyboardSim.VkFromLetter(KEYLANG1)
-                    KeyboardSim.TapKey(67, New Byte() {17}, 10)
-                    KeyboardSim.TapKey(vkE, New Byte() {17, 16}, 10)
+                    KeyboardSim.TapKey(KeyboardSim.VK_C, New Byte() {KeyboardSim.VK_CONTROL}, 10)
+                    KeyboardSim.TapKey(vkE, New Byte() {KeyboardSim.VK_CONTROL, KeyboardSim.VK_SHIFT}, 10)
                 Case 5
                     Dim vkE = KeyboardSim.VkFromLetter(KEYLANG2)
-                    KeyboardSim.TapKey(67, New Byte() {17}, 10)
-                    KeyboardSim.TapKey(vkE, New Byte() {17, 16}, 10)
+                    KeyboardSim.TapKey(KeyboardSim.VK_C, New Byte() {KeyboardSim.VK_CONTROL}, 10)
+                    KeyboardSim.TapKey(vkE, New Byte() {KeyboardSim.VK_CONTROL, KeyboardSim.VK_SHIFT}, 10)
                 Case 6
                     OpenCommandHelp()
                 Case Else
@@ -912,7 +912,7 @@ Partial Public Class AIBarFrm
                         ' running.
                         If editorProcess.ExitCode = 0 AndAlso _parentProcessId > 0 AndAlso CanRestorePromptEditorOwner() Then
                             Dim messageSender As New SendMessageToApp()
-                            messagePosted = messageSender.PostCustomMessageToProcess(_parentProcessId, 4000)
+                            messagePosted = messageSender.PostCustomMessageToProcess(_parentProcessId, RestartHelper.SettingsChangedMessageCode)
                         End If
                     End If
                 End Using
@@ -1008,10 +1008,10 @@ Partial Public Class AIBarFrm
         Dim keys As New List(Of Byte)()
         Dim remainingModifiers = modifiers And Not pressedModifiers
 
-        If (modifiers And Not pressedModifiers And 2UI) <> 0UI Then keys.Add(CByte(&H11)) ' VK_CONTROL
-        If (remainingModifiers And 1UI) <> 0UI Then keys.Add(CByte(&H12)) ' VK_MENU
-        If (remainingModifiers And 4UI) <> 0UI Then keys.Add(CByte(&H10)) ' VK_SHIFT
-        If (remainingModifiers And 8UI) <> 0UI Then keys.Add(CByte(&H5B)) ' VK_LWIN
+        If (modifiers And Not pressedModifiers And 2UI) <> 0UI Then keys.Add(KeyboardSim.VK_CONTROL)
+        If (remainingModifiers And 1UI) <> 0UI Then keys.Add(KeyboardSim.VK_MENU)
+        If (remainingModifiers And 4UI) <> 0UI Then keys.Add(KeyboardSim.VK_SHIFT)
+        If (remainingModifiers And 8UI) <> 0UI Then keys.Add(KeyboardSim.VK_LWIN)
 
         Return keys.ToArray()
     End Function
@@ -1021,10 +1021,10 @@ Partial Public Class AIBarFrm
 
         ' The high bit (&H8000) of GetAsyncKeyState is set while the key is down at the moment of
         ' the call. Either Windows key counts as 8.
-        If (GetAsyncKeyState(&H11) And &H8000S) <> 0 Then modifiers = modifiers Or 2UI ' VK_CONTROL
-        If (GetAsyncKeyState(&H12) And &H8000S) <> 0 Then modifiers = modifiers Or 1UI ' VK_MENU
-        If (GetAsyncKeyState(&H10) And &H8000S) <> 0 Then modifiers = modifiers Or 4UI ' VK_SHIFT
-        If (GetAsyncKeyState(&H5B) And &H8000S) <> 0 OrElse (GetAsyncKeyState(&H5C) And &H8000S) <> 0 Then modifiers = modifiers Or 8UI ' VK_LWIN / VK_RWIN
+        If (GetAsyncKeyState(KeyboardSim.VK_CONTROL) And &H8000S) <> 0 Then modifiers = modifiers Or 2UI
+        If (GetAsyncKeyState(KeyboardSim.VK_MENU) And &H8000S) <> 0 Then modifiers = modifiers Or 1UI
+        If (GetAsyncKeyState(KeyboardSim.VK_SHIFT) And &H8000S) <> 0 Then modifiers = modifiers Or 4UI
+        If (GetAsyncKeyState(KeyboardSim.VK_LWIN) And &H8000S) <> 0 OrElse (GetAsyncKeyState(&H5C) And &H8000S) <> 0 Then modifiers = modifiers Or 8UI ' &H5C is VK_RWIN
 
         Return modifiers
     End Function

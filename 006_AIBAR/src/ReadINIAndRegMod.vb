@@ -17,7 +17,7 @@ Module ReadINIAndRegMod
             Dim sValue As String = ""
             ' An empty default is passed to the API, so a missing key leaves the buffer empty and
             ' StdValue applies below.
-            Dim lenValue As String = ""
+            Dim defaultValue As String = ""
             '	Substitutingstring für 
             '	fehlende Werte im Init-File: 
             '	GetPrivateProfileString(...) 
@@ -25,7 +25,7 @@ Module ReadINIAndRegMod
             '	vorhandene Funktion auf, 
             '	welche direkt die Werte aus 
             '	den INI-Files holt:
-            GetPrivateProfileString(section, key, lenValue, sLine, sLine.Capacity, iniFilePath)
+            GetPrivateProfileString(section, key, defaultValue, sLine, sLine.Capacity, iniFilePath)
             'Gibts den Wert nicht, nimmt 
             '	er den DefaultValue:
             If sLine.Length = 0 Then
