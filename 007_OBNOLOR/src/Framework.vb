@@ -199,21 +199,21 @@ Public Class FRAMEWORK
 						Boolean.TryParse(ParamList(0), showWaitWindow)
 					End If
 
-					Dim waitTimeStr As String = If(ParamList.Length > 1 AndAlso Not String.IsNullOrWhiteSpace(ParamList(1)), ParamList(1), "0")
+					Dim progressBarParam As String = If(ParamList.Length > 1 AndAlso Not String.IsNullOrWhiteSpace(ParamList(1)), ParamList(1), "0")
 					Dim hinweisText As String = If(ParamList.Length > 2 AndAlso Not String.IsNullOrWhiteSpace(ParamList(2)), ParamList(2), "")
 
-					Dim textBorderLeft As Integer = 12
+					Dim fontSizePx As Integer = 12
 					If ParamList.Length > 3 AndAlso Not String.IsNullOrWhiteSpace(ParamList(3)) Then
-						' TryParse writes 0 on failure, so non-numeric text gives a left border of
+						' TryParse writes 0 on failure, so non-numeric text gives a font size of
 						' 0, not 12.
-						Integer.TryParse(ParamList(3), textBorderLeft)
+						Integer.TryParse(ParamList(3), fontSizePx)
 					End If
 
 					Dim backColorParam As String = If(ParamList.Length > 4 AndAlso Not String.IsNullOrWhiteSpace(ParamList(4)), ParamList(4), "")
 					Dim foreColorParam As String = If(ParamList.Length > 5 AndAlso Not String.IsNullOrWhiteSpace(ParamList(5)), ParamList(5), "")
 
 					' === Aufruf ===
-					Warte.WaitForm(showWaitWindow, waitTimeStr, hinweisText, textBorderLeft, backColorParam, foreColorParam)
+					Warte.WaitForm(showWaitWindow, progressBarParam, hinweisText, fontSizePx, backColorParam, foreColorParam)
 					Return ""
 
 				'Clipboard zurücksetzen

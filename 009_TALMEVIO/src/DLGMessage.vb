@@ -32,14 +32,14 @@ Public Class DLGMessage
 
     ''' <summary>
     ''' The form has no title bar. A left press on the background is sent to Windows as a caption
-    ''' press (&amp;HA1 and 2 match WM_NCLBUTTONDOWN and HTCAPTION in DLGModule), and Windows then
+    ''' press (WM_NCLBUTTONDOWN with HTCAPTION), and Windows then
     ''' drags the window. ReleaseCapture comes first so the form's own mouse capture does not hold
     ''' the drag.
     ''' </summary>
     Private Sub Form1_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
         If e.Button = System.Windows.Forms.MouseButtons.Left Then
             DLGModule.ReleaseCapture()
-            DLGModule.SendMessage(Me.Handle, &HA1, New IntPtr(&H2), IntPtr.Zero)
+            DLGModule.SendMessage(Me.Handle, DLGModule.WM_NCLBUTTONDOWN, New IntPtr(DLGModule.HTCAPTION), IntPtr.Zero)
         End If
     End Sub
     ''' <summary>
@@ -49,7 +49,7 @@ Public Class DLGMessage
     Private Sub TITLE_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles TITLE.MouseDown
         If e.Button = System.Windows.Forms.MouseButtons.Left Then
             DLGModule.ReleaseCapture()
-            DLGModule.SendMessage(Me.Handle, &HA1, New IntPtr(&H2), IntPtr.Zero)
+            DLGModule.SendMessage(Me.Handle, DLGModule.WM_NCLBUTTONDOWN, New IntPtr(DLGModule.HTCAPTION), IntPtr.Zero)
         End If
     End Sub
 
