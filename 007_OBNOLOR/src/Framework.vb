@@ -856,14 +856,14 @@ Public Class FRAMEWORK
 				' checks. A holiday on a Saturday therefore lowers the count by one, not two.
 				If ohneSamstage And Not ignoriertFT Then
 					Dim tmpDay As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-					If tmpDay = 7 Then
+					If tmpDay = eWeekDay.Saturday Then
 						ignoriertFT = True
 						chkDatum = chkDatum.Date.AddDays(1)
 					End If
 				End If
 				If ohneSonntage And Not ignoriertFT Then
 					Dim tmpDay As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-					If tmpDay = 1 Then
+					If tmpDay = eWeekDay.Sunday Then
 						ignoriertFT = True
 						chkDatum = chkDatum.Date.AddDays(1)
 					End If
@@ -969,7 +969,7 @@ Public Class FRAMEWORK
 
 				If ohneSamstage And Not ignoriertFT Then
 					Dim tmpDay As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-					If tmpDay = 7 Then
+					If tmpDay = eWeekDay.Saturday Then
 						ignoriertFT = True
 						berechnungOhneSamstag = True
 						noOrderDay = True
@@ -977,7 +977,7 @@ Public Class FRAMEWORK
 				End If
 				If ohneSonntage And Not ignoriertFT Then
 					Dim tmpDay As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-					If tmpDay = 1 Then
+					If tmpDay = eWeekDay.Sunday Then
 						ignoriertFT = True
 						berechnungOhneSonntag = True
 						noOrderDay = True
@@ -986,19 +986,19 @@ Public Class FRAMEWORK
 
 				Dim tmpW As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
 				Select Case tmpW
-					Case 1
+					Case eWeekDay.Sunday
 						tmpTag = "So"
-					Case 2
+					Case eWeekDay.Monday
 						tmpTag = "Mo"
-					Case 3
+					Case eWeekDay.Tuesday
 						tmpTag = "Di"
-					Case 4
+					Case eWeekDay.Wednesday
 						tmpTag = "Mi"
-					Case 5
+					Case eWeekDay.Thursday
 						tmpTag = "Do"
-					Case 6
+					Case eWeekDay.Friday
 						tmpTag = "Fr"
-					Case 7
+					Case eWeekDay.Saturday
 						tmpTag = "Sa"
 				End Select
 
@@ -1096,7 +1096,7 @@ Public Class FRAMEWORK
 
 				If ohneSamstage And Not ignoriertFT Then
 					Dim tmpDay As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-					If tmpDay = 7 Then
+					If tmpDay = eWeekDay.Saturday Then
 						ignoriertFT = True
 						berechnungOhneSamstag = True
 						noOrderDay = True
@@ -1104,7 +1104,7 @@ Public Class FRAMEWORK
 				End If
 				If ohneSonntage And Not ignoriertFT Then
 					Dim tmpDay As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-					If tmpDay = 1 Then
+					If tmpDay = eWeekDay.Sunday Then
 						ignoriertFT = True
 						berechnungOhneSonntag = True
 						noOrderDay = True
@@ -1113,19 +1113,19 @@ Public Class FRAMEWORK
 
 				Dim tmpW As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
 				Select Case tmpW
-					Case 1
+					Case eWeekDay.Sunday
 						tmpTag = "So"
-					Case 2
+					Case eWeekDay.Monday
 						tmpTag = "Mo"
-					Case 3
+					Case eWeekDay.Tuesday
 						tmpTag = "Di"
-					Case 4
+					Case eWeekDay.Wednesday
 						tmpTag = "Mi"
-					Case 5
+					Case eWeekDay.Thursday
 						tmpTag = "Do"
-					Case 6
+					Case eWeekDay.Friday
 						tmpTag = "Fr"
-					Case 7
+					Case eWeekDay.Saturday
 						tmpTag = "Sa"
 				End Select
 
@@ -1206,10 +1206,10 @@ Public Class FRAMEWORK
 					End If
 				Next
 			End If
-			If ohneSamstage And Weekday(chkDate, FirstDayOfWeek.Sunday) = 7 Then
+			If ohneSamstage And Weekday(chkDate, FirstDayOfWeek.Sunday) = eWeekDay.Saturday Then
 				Return False
 			End If
-			If ohneSonntage And Weekday(chkDate, FirstDayOfWeek.Sunday) = 1 Then
+			If ohneSonntage And Weekday(chkDate, FirstDayOfWeek.Sunday) = eWeekDay.Sunday Then
 				Return False
 			End If
 			Return True
@@ -1261,7 +1261,7 @@ Public Class FRAMEWORK
 						End If
 					Next
 				End If
-				If ohneSamstage And Weekday(chkDate, FirstDayOfWeek.Sunday) = 7 Then
+				If ohneSamstage And Weekday(chkDate, FirstDayOfWeek.Sunday) = eWeekDay.Saturday Then
 					If [checked] Then
 						chkDate = chkDate.Date.AddDays(1)
 						tage = tage + 1
@@ -1271,7 +1271,7 @@ Public Class FRAMEWORK
 					End If
 					Continue Do
 				End If
-				If ohneSonntage And Weekday(chkDate, FirstDayOfWeek.Sunday) = 1 Then
+				If ohneSonntage And Weekday(chkDate, FirstDayOfWeek.Sunday) = eWeekDay.Sunday Then
 					If [checked] Then
 						chkDate = chkDate.Date.AddDays(1)
 						tage = tage + 1

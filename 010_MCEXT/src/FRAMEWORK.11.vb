@@ -83,7 +83,7 @@ Partial Public Class FRAMEWORK
 
                 If ohneSamstage And Not ignoriertFT Then
                     Dim tmpDay As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-                    If tmpDay = 7 Then
+                    If tmpDay = eWeekDay.Saturday Then
                         ignoriertFT = True
                         berechnungOhneSamstag = True
                         noOrderDay = True
@@ -91,7 +91,7 @@ Partial Public Class FRAMEWORK
                 End If
                 If ohneSonntage And Not ignoriertFT Then
                     Dim tmpDay As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
-                    If tmpDay = 1 Then
+                    If tmpDay = eWeekDay.Sunday Then
                         ignoriertFT = True
                         berechnungOhneSonntag = True
                         noOrderDay = True
@@ -100,19 +100,19 @@ Partial Public Class FRAMEWORK
 
                 Dim tmpW As Integer = Weekday(chkDatum, FirstDayOfWeek.Sunday)
                 Select Case tmpW
-                    Case 1
+                    Case eWeekDay.Sunday
                         tmpTag = "So"
-                    Case 2
+                    Case eWeekDay.Monday
                         tmpTag = "Mo"
-                    Case 3
+                    Case eWeekDay.Tuesday
                         tmpTag = "Di"
-                    Case 4
+                    Case eWeekDay.Wednesday
                         tmpTag = "Mi"
-                    Case 5
+                    Case eWeekDay.Thursday
                         tmpTag = "Do"
-                    Case 6
+                    Case eWeekDay.Friday
                         tmpTag = "Fr"
-                    Case 7
+                    Case eWeekDay.Saturday
                         tmpTag = "Sa"
                 End Select
 
@@ -195,10 +195,10 @@ Partial Public Class FRAMEWORK
                     End If
                 Next
             End If
-            If ohneSamstage And Weekday(chkDate, FirstDayOfWeek.Sunday) = 7 Then
+            If ohneSamstage And Weekday(chkDate, FirstDayOfWeek.Sunday) = eWeekDay.Saturday Then
                 Return False
             End If
-            If ohneSonntage And Weekday(chkDate, FirstDayOfWeek.Sunday) = 1 Then
+            If ohneSonntage And Weekday(chkDate, FirstDayOfWeek.Sunday) = eWeekDay.Sunday Then
                 Return False
             End If
             Return True

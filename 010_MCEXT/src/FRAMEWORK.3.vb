@@ -362,14 +362,14 @@ Partial Public Class FRAMEWORK
                 'Wochentag ermitteln: Mit Parameter Sonntag = 1 , Montag = 2, Samstag = 7
                 If (ohneSamstage = True And FlgFeiertag = False) Then
                     Select Case Weekday(aktDatum, FirstDayOfWeek.Sunday) ' Wochentagberechnung Sonntag als Tag indem Woche beginnt
-                        Case 7  'Samstag
+                        Case eWeekDay.Saturday  'Samstag
                             FlgFeiertag = True
                             aktDatum = aktDatum.Date.AddDays(1)
                     End Select
                 End If
                 If (ohneSonntage = True And FlgFeiertag = False) Then
                     Select Case Weekday(aktDatum, FirstDayOfWeek.Sunday) ' Wochentagberechnung Sonntag als Tag indem Woche beginnt
-                        Case 1 'Sonntag
+                        Case eWeekDay.Sunday 'Sonntag
                             FlgFeiertag = True
                             aktDatum = aktDatum.Date.AddDays(1)
                     End Select
