@@ -1192,13 +1192,13 @@ Public NotInheritable Class MarkdownViewer
         ' The column count is the largest number of cells in any row. Example: rows with 3 and 2
         ' cells give 3 equal columns, and the shorter row leaves its last column empty. colspan
         ' and rowspan are not read.
-        Dim columns = CInt(rows.Max(
+        Dim columns = rows.Max(
             Function(row) row.Elements().Count(
                 Function(cell)
                     Dim cellName = cell.Name.LocalName
                     Return cellName.Equals("th", StringComparison.OrdinalIgnoreCase) OrElse
                         cellName.Equals("td", StringComparison.OrdinalIgnoreCase)
-                End Function)))
+                End Function))
         ' Rows without any th or td cells render no grid at all.
         If columns = 0 Then Return
 

@@ -40,12 +40,12 @@ Namespace Services
             ' Matching is done on message text. For HTTP failures that text has the form "HTTP 403
             ' (Forbidden): <server detail>", built in SendRequestAsync. A 403 qualifies only when
             ' "plugin" also appears, so other 403 errors are not redirected to local research.
-            Dim m As String = If(ex Is Nothing, String.Empty, ex.Message)
-            If m.IndexOf("Permission denied to use plugin", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
-            If m.IndexOf("HTTP 403", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso
-               m.IndexOf("plugin", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
-            If m.IndexOf("exceeds the available context size", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
-            If m.IndexOf("exceed_context_size_error", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
+            Dim message As String = If(ex Is Nothing, String.Empty, ex.Message)
+            If message.IndexOf("Permission denied to use plugin", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
+            If message.IndexOf("HTTP 403", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso
+               message.IndexOf("plugin", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
+            If message.IndexOf("exceeds the available context size", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
+            If message.IndexOf("exceed_context_size_error", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
             Return False
         End Function
 
@@ -67,15 +67,15 @@ Namespace Services
                String.IsNullOrWhiteSpace(reasoningOverride) Then Return False
             Dim path As String = If(configuration.ReasoningParameterPath, String.Empty).Trim()
             If path.Length = 0 Then Return False
-            Dim m As String = If(ex.Message, String.Empty)
+            Dim message As String = If(ex.Message, String.Empty)
             ' The whole configured path must occur in the message. For a nested path like
             ' "generationConfig.thinkingConfig.thinkingLevel", a message naming only
             ' "thinkingLevel" does not match.
-            If m.IndexOf(path, StringComparison.OrdinalIgnoreCase) < 0 Then Return False
-            Return m.IndexOf("Unrecognized key", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
-                   m.IndexOf("unknown parameter", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
-                   m.IndexOf("unsupported parameter", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
-                   m.IndexOf("extra_forbidden", StringComparison.OrdinalIgnoreCase) >= 0
+            If message.IndexOf(path, StringComparison.OrdinalIgnoreCase) < 0 Then Return False
+            Return message.IndexOf("Unrecognized key", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+                   message.IndexOf("unknown parameter", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+                   message.IndexOf("unsupported parameter", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+                   message.IndexOf("extra_forbidden", StringComparison.OrdinalIgnoreCase) >= 0
         End Function
 
         Private Shared Sub ReportUnsupportedReasoningFallback(progress As IProgress(Of ModelRequestProgress),
@@ -2117,13 +2117,13 @@ Namespace Services
                         End If
 
                         ' ResponseContentRead buffers the whole file before the size check below.
-                        Using response2 = Await client.SendAsync(request, HttpCompletionOption.ResponseContentRead,
-                                                                 cancellationToken).ConfigureAwait(False)
-                            If Not response2.IsSuccessStatusCode Then
+                        Using fileResponse = Await client.SendAsync(request, HttpCompletionOption.ResponseContentRead,
+                                                                    cancellationToken).ConfigureAwait(False)
+                            If Not fileResponse.IsSuccessStatusCode Then
                                 Throw New ModelCommunicationException(
-                                    $"Rückgabedatei konnte nicht geladen werden: HTTP {CInt(response2.StatusCode)} ({response2.ReasonPhrase}).")
+                                    $"Rückgabedatei konnte nicht geladen werden: HTTP {CInt(fileResponse.StatusCode)} ({fileResponse.ReasonPhrase}).")
                             End If
-                            Dim content() As Byte = Await response2.Content.ReadAsByteArrayAsync().ConfigureAwait(False)
+                            Dim content() As Byte = Await fileResponse.Content.ReadAsByteArrayAsync().ConfigureAwait(False)
                             ' The check uses the downloaded byte count, not a declared
                             ' Content-Length.
                             If content.Length > configuration.MaxFileBytes Then
@@ -2131,8 +2131,8 @@ Namespace Services
                                     $"Rückgabedatei '{file.FileName}' ist größer als MaxFileBytes={configuration.MaxFileBytes:N0}.")
                             End If
                             file.Data = content
-                            If response2.Content.Headers.ContentType IsNot Nothing Then
-                                file.MimeType = response2.Content.Headers.ContentType.MediaType
+                            If fileResponse.Content.Headers.ContentType IsNot Nothing Then
+                                file.MimeType = fileResponse.Content.Headers.ContentType.MediaType
                             End If
                         End Using
                     End Using
