@@ -26,11 +26,11 @@ Partial Class FRAMEWORK
 
                 Case "OUTLOOK"
                     ' --------------------------------------------------------------------------------------
-                    Dim pLinkName As String = If(ParamList.Length > 0, ParamList(0), "")
-                    Dim pLinkTabelle As String = If(ParamList.Length > 1, ParamList(1), "")
-                    Dim pLinkXwihl As String = If(ParamList.Length > 2, ParamList(2), "")
-                    Dim pWorkmode As String = If(ParamList.Length > 3, ParamList(3), "")
-                    Return OUTLOOK_MAIL(pLinkName, pLinkTabelle, pLinkXwihl, pWorkmode)
+                    Dim pTo As String = If(ParamList.Length > 0, ParamList(0), "")
+                    Dim pSubject As String = If(ParamList.Length > 1, ParamList(1), "")
+                    Dim pBody As String = If(ParamList.Length > 2, ParamList(2), "")
+                    Dim pAttachments As String = If(ParamList.Length > 3, ParamList(3), "")
+                    Return OUTLOOK_MAIL(pTo, pSubject, pBody, pAttachments)
                     ' --------------------------------------------------------------------------------------
 
 
@@ -39,18 +39,18 @@ Partial Class FRAMEWORK
                     Dim pTitle As String = If(ParamList.Length > 0, ParamList(0), "")
                     Dim pText As String = If(ParamList.Length > 1, ParamList(1), "")
                     Dim pItems As String = If(ParamList.Length > 2, ParamList(2), "")
-                    Dim pMultiSelect As Boolean = (ParamList.Length > 3 AndAlso
+                    Dim pSorted As Boolean = (ParamList.Length > 3 AndAlso
                                                    {"1", "true", "ja", "yes", "y"}.Contains(ParamList(3).Trim().ToLower()))
                     ' IsNumeric accepts current-culture text, but Val reads only up to the first
                     ' character that is not part of an invariant number. Under a comma-decimal
                     ' culture "12,5" passes the check and becomes 12. CInt then rounds half to
                     ' even, so "2.5" gives 2 and "3.5" gives 4.
-                    Dim pX As Integer = If(ParamList.Length > 4 AndAlso IsNumeric(ParamList(4)), CInt(Val(ParamList(4))), 0)
-                    Dim pY As Integer = If(ParamList.Length > 5 AndAlso IsNumeric(ParamList(5)), CInt(Val(ParamList(5))), 0)
-                    Dim pTderBtn As String = If(ParamList.Length > 6, ParamList(6), "")
-                    Dim pTderItem As String = If(ParamList.Length > 7, ParamList(7), "")
+                    Dim pFormWidth As Integer = If(ParamList.Length > 4 AndAlso IsNumeric(ParamList(4)), CInt(Val(ParamList(4))), 0)
+                    Dim pFormHeight As Integer = If(ParamList.Length > 5 AndAlso IsNumeric(ParamList(5)), CInt(Val(ParamList(5))), 0)
+                    Dim pThemeIniPath As String = If(ParamList.Length > 6, ParamList(6), "")
+                    Dim pThemeMode As String = If(ParamList.Length > 7, ParamList(7), "")
                     ' An empty label falls back to "OK", just as a missing one does.
-                    Dim pLbl1 As String = If(ParamList.Length > 8 AndAlso ParamList(8) <> "", ParamList(8), "OK")
+                    Dim pBtnOKText As String = If(ParamList.Length > 8 AndAlso ParamList(8) <> "", ParamList(8), "OK")
 
                     ' Items are separated by ";", trimmed, and empty entries are dropped while
                     ' order and duplicates are kept: "a; ;b;a" gives {"a","b","a"}.
@@ -60,9 +60,9 @@ Partial Class FRAMEWORK
                         .ToArray
 
                     Return SHOW_DLGCOMBO(pTitle, pText, lst,
-                                             pMultiSelect,
-                                             pX, pY, pTderBtn, pTderItem,
-                                             pLbl1)
+                                             pSorted,
+                                             pFormWidth, pFormHeight, pThemeIniPath, pThemeMode,
+                                             pBtnOKText)
 
                     ' --------------------------------------------------------------------------------------
 
@@ -72,17 +72,17 @@ Partial Class FRAMEWORK
                     Dim pTitle As String = If(ParamList.Length > 0, ParamList(0), "")
                     Dim pText As String = If(ParamList.Length > 1, ParamList(1), "")
                     Dim pItems As String = If(ParamList.Length > 2, ParamList(2), "")
-                    Dim pMultiSelect As Boolean = (ParamList.Length > 3 AndAlso
+                    Dim pSorted As Boolean = (ParamList.Length > 3 AndAlso
                                                    {"1", "true", "ja", "yes", "y"}.Contains(ParamList(3).Trim().ToLower()))
-                    ' DLGLIST adds width and height at positions 6 and 7, which shifts the button,
-                    ' item and label parameters two places later than in DLGCOMBO.
-                    Dim pX As Integer = If(ParamList.Length > 4 AndAlso IsNumeric(ParamList(4)), CInt(Val(ParamList(4))), 0)
-                    Dim pY As Integer = If(ParamList.Length > 5 AndAlso IsNumeric(ParamList(5)), CInt(Val(ParamList(5))), 0)
-                    Dim pW As Integer = If(ParamList.Length > 6 AndAlso IsNumeric(ParamList(6)), CInt(Val(ParamList(6))), 0)
-                    Dim pH As Integer = If(ParamList.Length > 7 AndAlso IsNumeric(ParamList(7)), CInt(Val(ParamList(7))), 0)
-                    Dim pTderBtn As String = If(ParamList.Length > 8, ParamList(8), "")
-                    Dim pTderItem As String = If(ParamList.Length > 9, ParamList(9), "")
-                    Dim pLbl1 As String = If(ParamList.Length > 10 AndAlso ParamList(10) <> "", ParamList(10), "OK")
+                    ' DLGLIST adds the selection limits at positions 6 and 7, which shifts the theme
+                    ' and label parameters two places later than in DLGCOMBO.
+                    Dim pFormWidth As Integer = If(ParamList.Length > 4 AndAlso IsNumeric(ParamList(4)), CInt(Val(ParamList(4))), 0)
+                    Dim pFormHeight As Integer = If(ParamList.Length > 5 AndAlso IsNumeric(ParamList(5)), CInt(Val(ParamList(5))), 0)
+                    Dim pListMin As Integer = If(ParamList.Length > 6 AndAlso IsNumeric(ParamList(6)), CInt(Val(ParamList(6))), 0)
+                    Dim pListMax As Integer = If(ParamList.Length > 7 AndAlso IsNumeric(ParamList(7)), CInt(Val(ParamList(7))), 0)
+                    Dim pThemeIniPath As String = If(ParamList.Length > 8, ParamList(8), "")
+                    Dim pThemeMode As String = If(ParamList.Length > 9, ParamList(9), "")
+                    Dim pBtnOKText As String = If(ParamList.Length > 10 AndAlso ParamList(10) <> "", ParamList(10), "OK")
 
                     Dim lst As String() = pItems.Split(";"c) _
                         .Select(Function(x) x.Trim()) _
@@ -90,9 +90,9 @@ Partial Class FRAMEWORK
                         .ToArray
 
                     Return SHOW_DLGLIST(pTitle, pText, lst,
-                                             pMultiSelect,
-                                             pX, pY, pW, pH, pTderBtn, pTderItem,
-                                             pLbl1)
+                                             pSorted,
+                                             pFormWidth, pFormHeight, pListMin, pListMax, pThemeIniPath, pThemeMode,
+                                             pBtnOKText)
 
                     ' --------------------------------------------------------------------------------------
 
@@ -101,23 +101,23 @@ Partial Class FRAMEWORK
                     ' -------------------------------------------------------------------------
                     Dim pTitle As String = If(ParamList.Length > 0, ParamList(0), "")
                     Dim pText As String = If(ParamList.Length > 1, ParamList(1), "")
-                    Dim pRegExp As String = If(ParamList.Length > 2, ParamList(2), "")
-                    Dim pX As Integer = If(ParamList.Length > 3 AndAlso IsNumeric(ParamList(3)), CInt(Val(ParamList(3))), 0)
-                    Dim pY As Integer = If(ParamList.Length > 4 AndAlso IsNumeric(ParamList(4)), CInt(Val(ParamList(4))), 0)
-                    Dim pPicfilename As String = If(ParamList.Length > 5, ParamList(5), "")
-                    ' Height comes before width in the parameter order, and both go to
-                    ' SHOW_DLGTEXT as raw strings.
-                    Dim pPicH As String = If(ParamList.Length > 6, ParamList(6), "")
-                    Dim pPicW As String = If(ParamList.Length > 7, ParamList(7), "")
-                    Dim pXY As Integer = If(ParamList.Length > 8 AndAlso IsNumeric(ParamList(8)), CInt(Val(ParamList(8))), 0)
-                    Dim pCombo As Boolean = (ParamList.Length > 9 AndAlso {"1", "true", "ja", "yes", "y"}.Contains(ParamList(9).Trim().ToLower()))
-                    Dim pMultiSelect As String = If(ParamList.Length > 10, ParamList(10), "")
-                    Dim pTderBtn As String = If(ParamList.Length > 11, ParamList(11), "")
+                    Dim pStartValue As String = If(ParamList.Length > 2, ParamList(2), "")
+                    Dim pFormWidth As Integer = If(ParamList.Length > 3 AndAlso IsNumeric(ParamList(3)), CInt(Val(ParamList(3))), 0)
+                    Dim pFormHeight As Integer = If(ParamList.Length > 4 AndAlso IsNumeric(ParamList(4)), CInt(Val(ParamList(4))), 0)
+                    Dim pFormatCase As String = If(ParamList.Length > 5, ParamList(5), "")
+                    ' The format type and the allowed characters go to SHOW_DLGTEXT as raw
+                    ' strings.
+                    Dim pFormatType As String = If(ParamList.Length > 6, ParamList(6), "")
+                    Dim pAllowedChars As String = If(ParamList.Length > 7, ParamList(7), "")
+                    Dim pMaxLen As Integer = If(ParamList.Length > 8 AndAlso IsNumeric(ParamList(8)), CInt(Val(ParamList(8))), 0)
+                    Dim pMultiLine As Boolean = (ParamList.Length > 9 AndAlso {"1", "true", "ja", "yes", "y"}.Contains(ParamList(9).Trim().ToLower()))
+                    Dim pThemeIniPath As String = If(ParamList.Length > 10, ParamList(10), "")
+                    Dim pThemeMode As String = If(ParamList.Length > 11, ParamList(11), "")
                     ' In this command, position 12 defaults to "OK" when missing or empty.
-                    Dim pTderItem As String = If(ParamList.Length > 12 AndAlso ParamList(12) <> "", ParamList(12), "OK")
+                    Dim pBtnOKText As String = If(ParamList.Length > 12 AndAlso ParamList(12) <> "", ParamList(12), "OK")
 
-                    Return SHOW_DLGTEXT(pTitle, pText, pRegExp, pX, pY, pPicfilename, pPicH, pPicW, pXY, pCombo, pMultiSelect, pTderBtn,
-                                        pTderItem)
+                    Return SHOW_DLGTEXT(pTitle, pText, pStartValue, pFormWidth, pFormHeight, pFormatCase, pFormatType, pAllowedChars, pMaxLen, pMultiLine, pThemeIniPath, pThemeMode,
+                                        pBtnOKText)
 
                     ' -------------------------------------------------------------------------
 
@@ -132,27 +132,27 @@ Partial Class FRAMEWORK
                     ' -------------------------------------------------------------------------
                     ' -------------------------------------------------------------------------
                     Dim pTitle As String = If(ParamList.Length > 0, ParamList(0), "")
-                    Dim pColHead As String = If(ParamList.Length > 1, ParamList(1), "")
-                    Dim pIconHead As String = If(ParamList.Length > 2, ParamList(2), "")
-                    Dim pColWidth As String = If(ParamList.Length > 3, ParamList(3), "")
-                    Dim pEditMask As String = If(ParamList.Length > 4, ParamList(4), "")
-                    Dim pKeyValues As String = If(ParamList.Length > 5, ParamList(5), "")
+                    Dim pBeschreibung As String = If(ParamList.Length > 1, ParamList(1), "")
+                    Dim pRetSQLSpec As String = If(ParamList.Length > 2, ParamList(2), "")
+                    Dim pDisplayFieldsSpec As String = If(ParamList.Length > 3, ParamList(3), "")
+                    Dim pRetFieldsSpec As String = If(ParamList.Length > 4, ParamList(4), "")
+                    Dim pSearchFldSpec As String = If(ParamList.Length > 5, ParamList(5), "")
                     ' Unlike the dialog cases, this uses CInt directly, which parses with the
-                    ' current culture and rounds half to even. A missing or non-numeric position
+                    ' current culture and rounds half to even. A missing or non-numeric limit
                     ' gives 0.
-                    Dim dX As Integer = If((ParamList.Length > 6 AndAlso IsNumeric(ParamList(6))), CInt(ParamList(6)), 0)
-                    Dim dY As Integer = If((ParamList.Length > 7 AndAlso IsNumeric(ParamList(7))), CInt(ParamList(7)), 0)
-                    Dim pMaxAnzahlCols As Integer = 0
-                    Dim pMaxAnzahlRows As Integer = 0
-                    ' Both limits stay 0 when absent or non-numeric. SHOW_GRID receives 0 in that
-                    ' case.
-                    If ParamList.Length > 8 AndAlso IsNumeric(ParamList(8)) Then pMaxAnzahlCols = CInt(ParamList(8))
-                    If ParamList.Length > 9 AndAlso IsNumeric(ParamList(9)) Then pMaxAnzahlRows = CInt(ParamList(9))
-                    Dim pViewButtonFlags As String = If(ParamList.Length > 10, ParamList(10), "")
-                    Dim pViewEntryMode As String = If(ParamList.Length > 11, ParamList(11), "")
-                    Dim res As String = SHOW_GRID(pTitle, pColHead, pIconHead, pColWidth, pEditMask, _
-                                                  pKeyValues, dX, dY, pMaxAnzahlCols, pMaxAnzahlRows, _
-                                                  pViewButtonFlags, pViewEntryMode)
+                    Dim pMinSelect As Integer = If((ParamList.Length > 6 AndAlso IsNumeric(ParamList(6))), CInt(ParamList(6)), 0)
+                    Dim pMaxSelect As Integer = If((ParamList.Length > 7 AndAlso IsNumeric(ParamList(7))), CInt(ParamList(7)), 0)
+                    Dim pFormWidth As Integer = 0
+                    Dim pFormHeight As Integer = 0
+                    ' Width and height stay 0 when absent or non-numeric. SHOW_GRID receives 0 in
+                    ' that case.
+                    If ParamList.Length > 8 AndAlso IsNumeric(ParamList(8)) Then pFormWidth = CInt(ParamList(8))
+                    If ParamList.Length > 9 AndAlso IsNumeric(ParamList(9)) Then pFormHeight = CInt(ParamList(9))
+                    Dim pThemeIniPath As String = If(ParamList.Length > 10, ParamList(10), "")
+                    Dim pThemeMode As String = If(ParamList.Length > 11, ParamList(11), "")
+                    Dim res As String = SHOW_GRID(pTitle, pBeschreibung, pRetSQLSpec, pDisplayFieldsSpec, pRetFieldsSpec, _
+                                                  pSearchFldSpec, pMinSelect, pMaxSelect, pFormWidth, pFormHeight, _
+                                                  pThemeIniPath, pThemeMode)
                     ' Like is case-sensitive here, so only an uppercase "ERR_" prefix triggers the
                     ' message box. The error text is still returned, so scripts must check the
                     ' prefix themselves.
@@ -169,19 +169,19 @@ Partial Class FRAMEWORK
                     Dim p_titel = If(ParamList.Length > 0, ParamList(0), "IXDELIX")
                     Dim p_text = If(ParamList.Length > 1, ParamList(1), "")
                     Dim p_bilddatei = If(ParamList.Length > 2, ParamList(2), "")
-                    ' Button and icon codes are passed lowercased, and the icon defaults to the
-                    ' text "false", not a Boolean.
+                    ' The button code and the clipboard flag are passed lowercased, and the flag
+                    ' defaults to the text "false", not a Boolean.
                     Dim p_button = If(ParamList.Length > 3, ParamList(3).ToLower(), "ok")
-                    Dim p_icon = If(ParamList.Length > 4, ParamList(4).ToLower(), "false")
+                    Dim p_clipboard = If(ParamList.Length > 4, ParamList(4).ToLower(), "false")
                     ' Narrower than the other flags: no trimming, and only "1", "true" or "ja"
                     ' count. "yes" and "y" give False.
-                    Dim p_standard = If(ParamList.Length > 5 AndAlso {"1", "true", "ja"}.Contains(ParamList(5).ToLower()), True, False)
-                    Dim p_button_x = If(ParamList.Length > 6 AndAlso IsNumeric(ParamList(6)), CInt(ParamList(6)), 0)
-                    Dim p_button_y = If(ParamList.Length > 7 AndAlso IsNumeric(ParamList(7)), CInt(ParamList(7)), 0)
-                    Dim p_zusatz = If(ParamList.Length > 8, ParamList(8), "")
-                    Dim p_zusatz_tipp = If(ParamList.Length > 9, ParamList(9), "")
-                    Dim res = SHOW_DLGMSG(p_titel, p_text, p_bilddatei, p_button, p_icon, p_standard,
-                                    p_button_x, p_button_y, p_zusatz, p_zusatz_tipp)
+                    Dim p_rtf = If(ParamList.Length > 5 AndAlso {"1", "true", "ja"}.Contains(ParamList(5).ToLower()), True, False)
+                    Dim p_width = If(ParamList.Length > 6 AndAlso IsNumeric(ParamList(6)), CInt(ParamList(6)), 0)
+                    Dim p_height = If(ParamList.Length > 7 AndAlso IsNumeric(ParamList(7)), CInt(ParamList(7)), 0)
+                    Dim p_theme_ini = If(ParamList.Length > 8, ParamList(8), "")
+                    Dim p_theme_mode = If(ParamList.Length > 9, ParamList(9), "")
+                    Dim res = SHOW_DLGMSG(p_titel, p_text, p_bilddatei, p_button, p_clipboard, p_rtf,
+                                    p_width, p_height, p_theme_ini, p_theme_mode)
                     Return res
                     ' -|--------------------------------------------------------|-----------
 
@@ -367,15 +367,15 @@ Partial Class FRAMEWORK
 
                 Case "VALIDATEXML"
 
-                    Dim xmlFile As String = ParamList(0)
-                    Dim xsdFile As String = ParamList(1)
+                    Dim xmlInput As String = ParamList(0)
+                    Dim xsdFiles As String = ParamList(1)
 
                     ' Boolean.Parse accepts only "true" or "false" in any case, with surrounding
                     ' blanks allowed. "1", "ja" or a missing parameter throws, and the call then
                     ' returns Nothing.
-                    Dim valid As Boolean = Boolean.Parse(ParamList(2))
+                    Dim isXmlString As Boolean = Boolean.Parse(ParamList(2))
 
-                    Dim errorLines As List(Of String) = ValidateXml(xmlFile, xsdFile, valid)
+                    Dim errorLines As List(Of String) = ValidateXml(xmlInput, xsdFiles, isXmlString)
 
                     If errorLines.Count = 0 Then
                         retString = ""
@@ -387,9 +387,9 @@ Partial Class FRAMEWORK
 
                 Case "FORMATXML"
                     Dim xml As String = ParamList(0)
-                    Dim preserveNodes As Boolean = Boolean.Parse(ParamList(1))
+                    Dim isXmlString As Boolean = Boolean.Parse(ParamList(1))
 
-                    Dim formattedXml As String = FormatXmlInput(xml, preserveNodes)
+                    Dim formattedXml As String = FormatXmlInput(xml, isXmlString)
 
                     retString = formattedXml
                     Return retString
@@ -476,9 +476,9 @@ Partial Class FRAMEWORK
                 Case "WRITE_ONE_FILE_FROMEXTENSION"
                     ' -|--------------------------------------------------------|-----------------------------
 
-                    Dim certFilePath As String = If(ParamList.Length >= 1, ParamList(0), "")
-                    Dim pwd As String = If(ParamList.Length >= 2, ParamList(1), "")
-                    Dim appendDataString As String = If(ParamList.Length >= 3, ParamList(2), "")
+                    Dim dirPath As String = If(ParamList.Length >= 1, ParamList(0), "")
+                    Dim extension As String = If(ParamList.Length >= 2, ParamList(1), "")
+                    Dim outputFileName As String = If(ParamList.Length >= 3, ParamList(2), "")
 
                     ' Append accepts "true", "1", "yes" or "y", but not "ja". Without a fifth
                     ' parameter the encoding name stays "utf-8 mit bom".
@@ -493,7 +493,7 @@ Partial Class FRAMEWORK
                     End If
 
 
-                    Dim fileWrittenWithoutIssue As Boolean = WRITE_ONE_FILE_FROMEXTENSION(certFilePath, pwd, appendDataString, append, fileEncoding)
+                    Dim fileWrittenWithoutIssue As Boolean = WRITE_ONE_FILE_FROMEXTENSION(dirPath, extension, outputFileName, append, fileEncoding)
                     ' The script receives "True" or "False" from Boolean.ToString.
                     retString = fileWrittenWithoutIssue.ToString()
 
@@ -502,18 +502,18 @@ Partial Class FRAMEWORK
                     ' ------------------------------------------------------------------------------------
                 Case "MOVE_FILES"
                     ' ------------------------------------------------------------------------------------
-                    Dim spath As String = ParamList(0)
-                    Dim dpath As String = ParamList(1)
-                    Dim filter As String = ParamList(2)
-                    Dim fc As Boolean = False
+                    Dim sourcePath As String = ParamList(0)
+                    Dim extension As String = ParamList(1)
+                    Dim targetPath As String = ParamList(2)
+                    Dim overwrite As Boolean = False
                     If Not ParamList.Length < 4 Then
                         Dim moveString = ParamList(3).ToString().Trim().ToLowerInvariant()
                         ' This flag accepts only "true", "1" or "yes". "y" and "ja" count as False
                         ' here.
-                        fc = (moveString = "true" OrElse moveString = "1" OrElse moveString = "yes")
+                        overwrite = (moveString = "true" OrElse moveString = "1" OrElse moveString = "yes")
                     End If
 
-                    Dim b As Boolean = MOVE_FILES(spath, dpath, filter, fc)
+                    Dim b As Boolean = MOVE_FILES(sourcePath, extension, targetPath, overwrite)
                     retString = b.ToString()
 
                     Return retString
@@ -524,54 +524,54 @@ Partial Class FRAMEWORK
 
                     Dim pTitle As String = If(ParamList.Length > 0, ParamList(0), "")
                     Dim pText As String = If(ParamList.Length > 1, ParamList(1), "")
-                    Dim pFilterExtensions As String = If(ParamList.Length > 2, ParamList(2), "")
-                    Dim pFiletyp As String = If(ParamList.Length > 3, ParamList(3).ToLower(), "combo")
-                    Dim pMultiSelect As Boolean = (ParamList.Length > 4 AndAlso {"true", "1", "ja", "yes", "y"}.Contains(ParamList(4).Trim().ToLower()))
-                    Dim pIconNumber As Integer = If(ParamList.Length > 5 AndAlso IsNumeric(ParamList(5)), CInt(ParamList(5)), 0)
-                    ' Parsed with the current culture. Icon size defaults to 10, and width and
+                    Dim pItemsCsv As String = If(ParamList.Length > 2, ParamList(2), "")
+                    Dim pTyp As String = If(ParamList.Length > 3, ParamList(3).ToLower(), "combo")
+                    Dim pSorted As Boolean = (ParamList.Length > 4 AndAlso {"true", "1", "ja", "yes", "y"}.Contains(ParamList(4).Trim().ToLower()))
+                    Dim pControlHeight As Integer = If(ParamList.Length > 5 AndAlso IsNumeric(ParamList(5)), CInt(ParamList(5)), 0)
+                    ' Parsed with the current culture. Font size defaults to 10, and width and
                     ' height to 400 each.
-                    Dim pIconSize As Single = If(ParamList.Length > 6 AndAlso IsNumeric(ParamList(6)), CSng(ParamList(6)), 10)
+                    Dim pFontSize As Single = If(ParamList.Length > 6 AndAlso IsNumeric(ParamList(6)), CSng(ParamList(6)), 10)
                     Dim pWidth As Integer = If(ParamList.Length > 7 AndAlso IsNumeric(ParamList(7)), CInt(ParamList(7)), 400)
-                    Dim pHight As Integer = If(ParamList.Length > 8 AndAlso IsNumeric(ParamList(8)), CInt(ParamList(8)), 400)
-                    ' Button texts reach SHOW_DIALOG trimmed and lowercased.
-                    Dim pButtonTextL As String = If(ParamList.Length > 9, ParamList(9).ToLower().Trim(), "")
-                    Dim pButtonTextR As String = If(ParamList.Length > 10, ParamList(10).ToLower().Trim(), "")
-                    Dim pCtlName As String = If(ParamList.Length > 11, ParamList(11), "")
-                    Dim pBtnPrompt As Integer = If(ParamList.Length > 12 AndAlso IsNumeric(ParamList(12)), CInt(ParamList(12)), 0)
-                    Dim pActionType As Integer = If(ParamList.Length > 13 AndAlso IsNumeric(ParamList(13)), CInt(ParamList(13)), 0)
-                    Dim pDoOnBtn As Integer = If(ParamList.Length > 14 AndAlso IsNumeric(ParamList(14)), CInt(ParamList(14)), 0)
-                    Dim pAllowCloseByMouse As Boolean = (ParamList.Length > 15 AndAlso {"true", "1", "ja", "yes", "y"}.Contains(ParamList(15).Trim().ToLower()))
-                    Dim pMainText As String = If(ParamList.Length > 16, ParamList(16).Trim(), "")
-                    Dim pExtraText As String = If(ParamList.Length > 17, ParamList(17).Trim(), "")
-                    Dim pNeedsSmartcard As Boolean = (ParamList.Length > 18 AndAlso {"true", "1", "ja", "yes", "y"}.Contains(ParamList(18).Trim().ToLower()))
+                    Dim pHeight As Integer = If(ParamList.Length > 8 AndAlso IsNumeric(ParamList(8)), CInt(ParamList(8)), 400)
+                    ' Format case and format type reach SHOW_DIALOG trimmed and lowercased.
+                    Dim pFormatCase As String = If(ParamList.Length > 9, ParamList(9).ToLower().Trim(), "")
+                    Dim pFormatType As String = If(ParamList.Length > 10, ParamList(10).ToLower().Trim(), "")
+                    Dim pAllowedChars As String = If(ParamList.Length > 11, ParamList(11), "")
+                    Dim pMaxLen As Integer = If(ParamList.Length > 12 AndAlso IsNumeric(ParamList(12)), CInt(ParamList(12)), 0)
+                    Dim pListMin As Integer = If(ParamList.Length > 13 AndAlso IsNumeric(ParamList(13)), CInt(ParamList(13)), 0)
+                    Dim pListMax As Integer = If(ParamList.Length > 14 AndAlso IsNumeric(ParamList(14)), CInt(ParamList(14)), 0)
+                    Dim pMultiline As Boolean = (ParamList.Length > 15 AndAlso {"true", "1", "ja", "yes", "y"}.Contains(ParamList(15).Trim().ToLower()))
+                    Dim pBackColor As String = If(ParamList.Length > 16, ParamList(16).Trim(), "")
+                    Dim pForeColor As String = If(ParamList.Length > 17, ParamList(17).Trim(), "")
+                    Dim pRtfText As Boolean = (ParamList.Length > 18 AndAlso {"true", "1", "ja", "yes", "y"}.Contains(ParamList(18).Trim().ToLower()))
 
                     ' ----------------------
-                    Dim lst As String() = pFilterExtensions.Split(";"c) _
+                    Dim lst As String() = pItemsCsv.Split(";"c) _
                         .Select(Function(x) x.Trim()) _
                         .Where(Function(x) x <> "") _
                         .ToArray
 
-                    ' Extensions are sorted case-insensitively only for multi-select.
-                    ' Single-select keeps the order given.
-                    If pMultiSelect = True Then System.Array.Sort(lst, StringComparer.InvariantCultureIgnoreCase)
+                    ' Items are sorted case-insensitively only when sorting is asked for.
+                    ' Otherwise the order given is kept.
+                    If pSorted = True Then System.Array.Sort(lst, StringComparer.InvariantCultureIgnoreCase)
 
                     Return SHOW_DIALOG(pTitle,
                                        pText,
                                        lst,
-                                       pFiletyp,
-                                       pMultiSelect,
-                                       pIconNumber,
-                                       pIconSize,
-                                       pWidth, pHight,
-                                       pButtonTextL, pButtonTextR,
-                                       pCtlName,
-                                       pBtnPrompt,
-                                       pActionType,
-                                       pDoOnBtn,
-                                       pAllowCloseByMouse,
-                                       pMainText,
-                                       pExtraText,
-                                       pNeedsSmartcard)
+                                       pTyp,
+                                       pSorted,
+                                       pControlHeight,
+                                       pFontSize,
+                                       pWidth, pHeight,
+                                       pFormatCase, pFormatType,
+                                       pAllowedChars,
+                                       pMaxLen,
+                                       pListMin,
+                                       pListMax,
+                                       pMultiline,
+                                       pBackColor,
+                                       pForeColor,
+                                       pRtfText)
 
 
                     ' -|--------------------------------------------------------|-----------------------------
@@ -798,39 +798,38 @@ Partial Class FRAMEWORK
                 Case "DATETIMEPICKER"
 
                     Dim pTitle As String = If(ParamList.Length > 0, ParamList(0), "")
-                    Dim pText As String = If(ParamList.Length > 1, ParamList(1), "")
-                    Dim pValue As String = If(ParamList.Length > 2, ParamList(2), "")
-                    Dim pFormat As String = If(ParamList.Length > 3, ParamList(3), "")
-                    Dim pHasCheckBox As Boolean = (ParamList.Length > 4 AndAlso {"true", "1", "ja", "yes", "y"}.Contains(ParamList(4).Trim().ToLower()))
-                    Dim pNeedsSmartcard As Boolean = (ParamList.Length > 5 AndAlso {"true", "1", "ja", "yes", "y"}.Contains(ParamList(5).Trim().ToLower()))
-                    ' Here the prompt value is a Single with default 10. DIALOG passes an Integer
-                    ' with default 0.
-                    Dim pBtnPrompt As Single = If(ParamList.Length > 6 AndAlso IsNumeric(ParamList(6)), CSng(ParamList(6)), 10)
-                    ' Button texts are trimmed but keep their case, unlike in DIALOG.
-                    Dim pButtonTextL As String = If(ParamList.Length > 7, ParamList(7).Trim(), "")
-                    Dim pButtonTextR As String = If(ParamList.Length > 8, ParamList(8).Trim(), "")
+                    Dim pStartDatum As String = If(ParamList.Length > 1, ParamList(1), "")
+                    Dim pMinDatum As String = If(ParamList.Length > 2, ParamList(2), "")
+                    Dim pMaxDatum As String = If(ParamList.Length > 3, ParamList(3), "")
+                    Dim pKeinSamstag As Boolean = (ParamList.Length > 4 AndAlso {"true", "1", "ja", "yes", "y"}.Contains(ParamList(4).Trim().ToLower()))
+                    Dim pKeinSonntag As Boolean = (ParamList.Length > 5 AndAlso {"true", "1", "ja", "yes", "y"}.Contains(ParamList(5).Trim().ToLower()))
+                    ' The font size is a Single with default 10, as in DIALOG.
+                    Dim pFontSize As Single = If(ParamList.Length > 6 AndAlso IsNumeric(ParamList(6)), CSng(ParamList(6)), 10)
+                    ' The colours are trimmed but keep their case.
+                    Dim pBackColor As String = If(ParamList.Length > 7, ParamList(7).Trim(), "")
+                    Dim pForeColor As String = If(ParamList.Length > 8, ParamList(8).Trim(), "")
 
                     ' ----------------------
 
                     retString = SHOW_DATETIME_DIALOG(pTitle,
-                                                    pText,
-                                                    pValue,
-                                                    pFormat,
-                                                    pHasCheckBox,
-                                                    pNeedsSmartcard,
-                                                            pBtnPrompt,
-                                                            pButtonTextL,
-                                                            pButtonTextR)
+                                                    pStartDatum,
+                                                    pMinDatum,
+                                                    pMaxDatum,
+                                                    pKeinSamstag,
+                                                    pKeinSonntag,
+                                                            pFontSize,
+                                                            pBackColor,
+                                                            pForeColor)
 
                     Return retString
 
                 Case "SYSINFO"
-                    Dim sTitle As String = If(ParamList.Length > 0, ParamList(0), "")
-                    Dim sText As String = If(ParamList.Length > 1, ParamList(1), "")
-                    ' When no section is given, the list uses "IXDELIX-Systeminformationen".
-                    Dim sSection As String = If(ParamList.Length > 2, ParamList(2), "IXDELIX-Systeminformationen")
+                    Dim sVerzeichnis As String = If(ParamList.Length > 0, ParamList(0), "")
+                    Dim sExtListe As String = If(ParamList.Length > 1, ParamList(1), "")
+                    ' When no title is given, the list uses "IXDELIX-Systeminformationen".
+                    Dim sTitel As String = If(ParamList.Length > 2, ParamList(2), "IXDELIX-Systeminformationen")
 
-                    SHOW_SYSINFO_LIST(sTitle, sText, sSection)
+                    SHOW_SYSINFO_LIST(sVerzeichnis, sExtListe, sTitel)
 
                     ' Always returns "", however the list dialog is closed.
                     Return ""
