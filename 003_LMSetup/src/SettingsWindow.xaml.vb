@@ -335,7 +335,7 @@ Public Class SettingsWindow
         UpdateWeldenorKiKeyStatus(model)
         If IsKnownTextOnlyGptOss(model.Model) AndAlso (model.SupportsFileInput OrElse model.SupportsPdfInput) Then
             ConnectionTestStatusText.Text = "⚠ GPT-OSS ist ein reines Textmodell. Native Datei- und PDF-Eingaben müssen deaktiviert werden; Textdateien sind nur über TextInline möglich."
-            ConnectionTestStatusText.Foreground = CType(New SolidColorBrush(Color.FromRgb(255, 200, 92)), Brush)
+            ConnectionTestStatusText.Foreground = New SolidColorBrush(Color.FromRgb(255, 200, 92))
         Else
             ConnectionTestStatusText.Text = If(model.IsTextToSpeech,
                 "Prüft die Spracherzeugung mit Modell und Stimme. Der kurze Testsatz wird nicht abgespielt.",
@@ -1246,7 +1246,7 @@ Public Class SettingsWindow
                 "In beiden Fällen werden nur URLs lokaler Modelle auf localhost umgestellt, nicht OpenAI-, Gemini- oder Claude-Endpunkte. Dadurch kann auch eine Sicherung mit Schlüsseln von der Originaldatei abweichen.",
                 "Schlüssel im INI-Export", MessageBoxButton.YesNoCancel, MessageBoxImage.Question, MessageBoxResult.Yes)
             ' A result of 0 (MessageBoxResult.None) is handled the same as Cancel.
-            If choice = MessageBoxResult.Cancel OrElse choice = 0 Then Return
+            If choice = MessageBoxResult.Cancel OrElse choice = MessageBoxResult.None Then Return
 
             Dim excludeCredentials = choice = MessageBoxResult.Yes
             ' Export reads the saved file at configurationPath, not the working copy, so unsaved

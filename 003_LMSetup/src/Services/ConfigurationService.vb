@@ -464,11 +464,12 @@ Namespace Services
                 configuration.Agent.DefaultModel = configuration.General.DefaultModel
             End If
 
-            If sections.TryGetValue("IXDELIX", agent) Then
-                configuration.Ixdelix.InitPath = GetValue(agent, "InitPath", String.Empty)
-                configuration.Ixdelix.LoginName = GetValue(agent, "LoginName", "INTERNAL")
-                configuration.Ixdelix.Password = GetValue(agent, "Password", String.Empty)
-                configuration.Ixdelix.SetDialogLogin = GetBoolean(agent, "SetDialogLogin", True)
+            Dim ixdelixValues As Dictionary(Of String, String) = Nothing
+            If sections.TryGetValue("IXDELIX", ixdelixValues) Then
+                configuration.Ixdelix.InitPath = GetValue(ixdelixValues, "InitPath", String.Empty)
+                configuration.Ixdelix.LoginName = GetValue(ixdelixValues, "LoginName", "INTERNAL")
+                configuration.Ixdelix.Password = GetValue(ixdelixValues, "Password", String.Empty)
+                configuration.Ixdelix.SetDialogLogin = GetBoolean(ixdelixValues, "SetDialogLogin", True)
             End If
 
             ' Raw section names as written in the file, used below to detect renames that would
