@@ -60,7 +60,7 @@ Partial Public Class FRAMEWORK
                 ' WM_NCLBUTTONDOWN with HTCAPTION (2) lets Windows run its own window drag, as if
                 ' the title bar had been grabbed.
                 ReleaseCapture()
-                SendMessage(ParentForm.Handle, WM_NCLBUTTONDOWN, 2, 0)
+                SendMessage(ParentForm.Handle, WM_NCLBUTTONDOWN, HTCAPTION, 0)
             End If
         End Sub
 
@@ -174,7 +174,7 @@ Partial Public Class FRAMEWORK
         Friend Sub HandleTitleBarMouseDown(sender As Object, e As MouseEventArgs)
             If e.Button = MouseButtons.Left Then
                 ReleaseCapture()
-                SendMessage(ParentForm.Handle, WM_NCLBUTTONDOWN, 2, 0)
+                SendMessage(ParentForm.Handle, WM_NCLBUTTONDOWN, HTCAPTION, 0)
             End If
         End Sub
 

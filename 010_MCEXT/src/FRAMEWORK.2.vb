@@ -180,9 +180,8 @@ Partial Class FRAMEWORK
                     Dim p_height = If(ParamList.Length > 7 AndAlso IsNumeric(ParamList(7)), CInt(ParamList(7)), 0)
                     Dim p_theme_ini = If(ParamList.Length > 8, ParamList(8), "")
                     Dim p_theme_mode = If(ParamList.Length > 9, ParamList(9), "")
-                    Dim res = SHOW_DLGMSG(p_titel, p_text, p_bilddatei, p_button, p_clipboard, p_rtf,
+                    Return SHOW_DLGMSG(p_titel, p_text, p_bilddatei, p_button, p_clipboard, p_rtf,
                                     p_width, p_height, p_theme_ini, p_theme_mode)
-                    Return res
                     ' -|--------------------------------------------------------|-----------
 
                 Case "GETDAUER"
@@ -308,9 +307,8 @@ Partial Class FRAMEWORK
 
                 Case "GET_GUID"
                     ' -------------------------------------------------------------------------
-                    Dim g As String = System.Guid.NewGuid.ToString()
                     ' The default GUID format: 36 lowercase characters with hyphens.
-                    Return g
+                    Return System.Guid.NewGuid.ToString()
 
                 Case "BASE64SET"
                     ' -------------------------------------------------------------------------
@@ -389,10 +387,7 @@ Partial Class FRAMEWORK
                     Dim xml As String = ParamList(0)
                     Dim isXmlString As Boolean = Boolean.Parse(ParamList(1))
 
-                    Dim formattedXml As String = FormatXmlInput(xml, isXmlString)
-
-                    retString = formattedXml
-                    Return retString
+                    Return FormatXmlInput(xml, isXmlString)
 
 
                 ' Only the visibility flag comes from the script, and it goes through
@@ -863,9 +858,7 @@ Partial Class FRAMEWORK
                     ' ===========================================================================================
                     Dim pDatum As String = If(ParamList.Length > 0, ParamList(0), "")
 
-                    Dim ret = GETWEEKNUMBER(pDatum)
-
-                    Return ret
+                    Return GETWEEKNUMBER(pDatum)
 
                     ' -------------------------------------------------------------------------------------------
                 Case "GETWEEKDATE"
@@ -877,9 +870,7 @@ Partial Class FRAMEWORK
                     Dim pKalenderWoche As String = If(ParamList.Length > 0, ParamList(0), "")
                     Dim pJahr As String = If(ParamList.Length > 1, ParamList(1), "")
 
-                    Dim ret = GETWEEKDATE(pKalenderWoche, pJahr)
-
-                    Return ret
+                    Return GETWEEKDATE(pKalenderWoche, pJahr)
 
                     ' -------------------------------------------------------------------------------------------
                 Case "GETWEEKLIST"
@@ -892,9 +883,7 @@ Partial Class FRAMEWORK
                     ' The count defaults to the text "0" and is passed to GETWEEKLIST unparsed.
                     Dim pAnzahlKW As String = If(ParamList.Length > 2, ParamList(2), "0")
 
-                    Dim ret = GETWEEKLIST(pDatum, pJahr, pAnzahlKW)
-
-                    Return ret
+                    Return GETWEEKLIST(pDatum, pJahr, pAnzahlKW)
 
                 ' Leaves the Select without a Return, so unknown commands give Nothing.
                 Case Else

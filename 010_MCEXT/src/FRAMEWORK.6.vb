@@ -590,7 +590,7 @@ Partial Public Class FRAMEWORK
         }
         btnOK.FlatAppearance.BorderSize = 0
         AddHandler btnOK.Click,
-        Sub(senderWheel, eWheel)
+        Sub(clickSender, clickArgs)
             pForm.Close()
         End Sub
 

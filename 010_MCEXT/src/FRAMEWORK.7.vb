@@ -439,7 +439,7 @@ Partial Public Class FRAMEWORK
 
         'Sortiersymbole zurücksetzen
         '----------------------------------------------------------
-        Dim Sort = New Action(
+        Dim resetSortGlyphs = New Action(
             Sub()
 
                 For Each col As DataGridViewColumn In _dgv.Columns
@@ -448,7 +448,7 @@ Partial Public Class FRAMEWORK
 
             End Sub
         )
-        Sort()
+        resetSortGlyphs()
 
 
         'Textbox-Höhe direkt nach Erzeugung festlegen

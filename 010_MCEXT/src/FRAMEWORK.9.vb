@@ -11,7 +11,7 @@ Partial Public Class FRAMEWORK
     ByVal maxLen As Integer, ByVal multiLine As Boolean, ByVal themeIniPath As String,
     ByVal themeMode As String, ByVal btnOKText As String) As String
 
-        Dim myCallback As New DialogState With {._owner = Me, ._maxLength = maxLen,
+        Dim dlgState As New DialogState With {._owner = Me, ._maxLength = maxLen,
             ._isMultiline = multiLine, ._result = ""}
 
         ' The working area is taken from the screen under the cursor, not the primary screen.
@@ -28,19 +28,19 @@ Partial Public Class FRAMEWORK
             If formHeight <= 1 Then formHeight = cwa.Height
         End If
 
-        Dim cfg As Color = Color.FromArgb(172, 185, 210)
-        myCallback.ParentForm = New Form With {
+        Dim backgroundColor As Color = Color.FromArgb(172, 185, 210)
+        dlgState.ParentForm = New Form With {
                     .FormBorderStyle = FormBorderStyle.None,
                     .StartPosition = FormStartPosition.CenterScreen,
                     .TopMost = True,
                     .Width = formWidth,
                     .Height = formHeight,
                     .KeyPreview = True,
-                    .BackColor = cfg
+                    .BackColor = backgroundColor
                 }
 
-        Dim dragHandler As New MouseEventHandler(AddressOf myCallback.HandleTitleBarMouseDown)
-        AddHandler myCallback.ParentForm.MouseDown, dragHandler
+        Dim dragHandler As New MouseEventHandler(AddressOf dlgState.HandleTitleBarMouseDown)
+        AddHandler dlgState.ParentForm.MouseDown, dragHandler
 
         ' Padding und gemeinsamer Abstand
         Dim pad As Integer = 15 ' gleicher Abstand rundherum
@@ -66,7 +66,7 @@ Partial Public Class FRAMEWORK
         layout.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
         layout.RowStyles.Add(New RowStyle(SizeType.AutoSize))
 
-        myCallback.ParentForm.Controls.Add(layout)
+        dlgState.ParentForm.Controls.Add(layout)
 
         ' --- 1) Titel (Label) ---
         Dim titleLabel As Label = Nothing
@@ -103,42 +103,42 @@ Partial Public Class FRAMEWORK
         End If
 
         ' --- 3) TextBox (Fill in eigener Zelle) ---
-        myCallback._textBox = New RichTextBox() With {
+        dlgState._textBox = New RichTextBox() With {
             .BorderStyle = BorderStyle.None,
             .Margin = New System.Windows.Forms.Padding(0, 0, 0, 6),
             .Text = If(startValue, ""),
             .Multiline = True
         }
 
-        If Not myCallback._isMultiline Then
-            myCallback._textBox.Multiline = False
-            myCallback._textBox.ScrollBars = RichTextBoxScrollBars.None
+        If Not dlgState._isMultiline Then
+            dlgState._textBox.Multiline = False
+            dlgState._textBox.ScrollBars = RichTextBoxScrollBars.None
             ' "Hg" covers ascender and descender height. The 8 pixels add space around the single
             ' line.
-            Dim h As Integer = TextRenderer.MeasureText("Hg", myCallback._textBox.Font).Height + 8
-            myCallback._textBox.Height = h
-            myCallback._textBox.Dock = DockStyle.Top
+            Dim h As Integer = TextRenderer.MeasureText("Hg", dlgState._textBox.Font).Height + 8
+            dlgState._textBox.Height = h
+            dlgState._textBox.Dock = DockStyle.Top
         Else
-            myCallback._textBox.Multiline = True
-            myCallback._textBox.ScrollBars = RichTextBoxScrollBars.Vertical
-            myCallback._textBox.Dock = DockStyle.Fill
+            dlgState._textBox.Multiline = True
+            dlgState._textBox.ScrollBars = RichTextBoxScrollBars.Vertical
+            dlgState._textBox.Dock = DockStyle.Fill
         End If
 
-        layout.Controls.Add(myCallback._textBox, 0, 2)
+        layout.Controls.Add(dlgState._textBox, 0, 2)
 
         ' --- 4) Buttons (rechtsbuendig) ---
         Dim innerText As String = "OK"
         ' In VB a Nothing string compares equal to "", so a null btnOKText also gives "OK".
         If btnOKText <> "" Then innerText = btnOKText
 
-        myCallback._okButton = New Button() With {.Text = innerText, .AutoSize = True}
-        myCallback._cancelButton = New Button() With {.Text = "Abbruch", .AutoSize = True}
+        dlgState._okButton = New Button() With {.Text = innerText, .AutoSize = True}
+        dlgState._cancelButton = New Button() With {.Text = "Abbruch", .AutoSize = True}
 
         'flachen windowstyle ohne farben wenn skin verwendung
-        myCallback._okButton.FlatStyle = FlatStyle.Flat
-        myCallback._okButton.FlatAppearance.BorderSize = 0   ' kein Rahmen
-        myCallback._cancelButton.FlatStyle = FlatStyle.Flat
-        myCallback._cancelButton.FlatAppearance.BorderSize = 0   ' kein Rahmen
+        dlgState._okButton.FlatStyle = FlatStyle.Flat
+        dlgState._okButton.FlatAppearance.BorderSize = 0   ' kein Rahmen
+        dlgState._cancelButton.FlatStyle = FlatStyle.Flat
+        dlgState._cancelButton.FlatAppearance.BorderSize = 0   ' kein Rahmen
 
         Dim btnTable As New TableLayoutPanel() With {
             .AutoSize = True,
@@ -161,8 +161,8 @@ Partial Public Class FRAMEWORK
             .Margin = New System.Windows.Forms.Padding(0)
         }
         ' Cancel is added first so it sits left of OK.
-        btnRow.Controls.Add(myCallback._cancelButton)
-        btnRow.Controls.Add(myCallback._okButton)
+        btnRow.Controls.Add(dlgState._cancelButton)
+        btnRow.Controls.Add(dlgState._okButton)
 
         ' The empty label fills the 100 % column and pushes the buttons to the right edge.
         btnTable.Controls.Add(New Label() With {.AutoSize = True, .Text = ""}, 0, 0)
@@ -177,7 +177,7 @@ Partial Public Class FRAMEWORK
             ' unchanged.
             If Not String.IsNullOrEmpty(MCAppPath) Then _
             themeIni = themeIni.Replace("{APPPATH}", MCAppPath)
-            THEME.ApplyTheme(myCallback.ParentForm, themeIni, themeMode)
+            THEME.ApplyTheme(dlgState.ParentForm, themeIni, themeMode)
         Else
             ' The title is enlarged only without a theme, since a theme is applied to the whole
             ' form.
@@ -190,49 +190,49 @@ Partial Public Class FRAMEWORK
 
         ' ---------- Eingabe-Validierung (Format) ----------
 
-        myCallback._caseMode = If(formatCase, "").Trim().ToLower()      ' z. B. lcase / ucase
+        dlgState._caseMode = If(formatCase, "").Trim().ToLower()      ' z. B. lcase / ucase
         ' Trimmed and lower-cased, so "ZAHL " matches "zahl".
-        myCallback._inputType = If(formatType, "").Trim().ToLower()      ' z. B. string / zahl / number / datum / date
-        myCallback._allowedChars = If(allowedChars, "")                   ' z. B. "0123456789.,-"
+        dlgState._inputType = If(formatType, "").Trim().ToLower()      ' z. B. string / zahl / number / datum / date
+        dlgState._allowedChars = If(allowedChars, "")                   ' z. B. "0123456789.,-"
 
         ' Standard-Zeichenvorgaben je Typ, falls nichts spezielles angegeben wurde
-        If String.IsNullOrEmpty(myCallback._allowedChars) Then
-            If myCallback._inputType = "zahl" OrElse myCallback._inputType = "number" OrElse myCallback._inputType = "numeric" Then
-                myCallback._allowedChars = "0123456789.,-"
-            ElseIf myCallback._inputType = "datum" OrElse myCallback._inputType = "date" Then
-                myCallback._allowedChars = "0123456789." ' Punkt erlauben
+        If String.IsNullOrEmpty(dlgState._allowedChars) Then
+            If dlgState._inputType = "zahl" OrElse dlgState._inputType = "number" OrElse dlgState._inputType = "numeric" Then
+                dlgState._allowedChars = "0123456789.,-"
+            ElseIf dlgState._inputType = "datum" OrElse dlgState._inputType = "date" Then
+                dlgState._allowedChars = "0123456789." ' Punkt erlauben
             End If
         End If
 
-        AddHandler myCallback._textBox.KeyPress, AddressOf myCallback.HandleKeyPress
+        AddHandler dlgState._textBox.KeyPress, AddressOf dlgState.HandleKeyPress
 
-        AddHandler myCallback._textBox.TextChanged, AddressOf myCallback.HandleTextChanged
+        AddHandler dlgState._textBox.TextChanged, AddressOf dlgState.HandleTextChanged
 
 
         ' --- Events: Button- und Form-Ereignisse
 
         ' Abbruch-Button
-        AddHandler myCallback._cancelButton.Click, AddressOf myCallback.HandleCancel
+        AddHandler dlgState._cancelButton.Click, AddressOf dlgState.HandleCancel
         ' OK-Button
-        AddHandler myCallback._okButton.Click, AddressOf myCallback.HandleOk
+        AddHandler dlgState._okButton.Click, AddressOf dlgState.HandleOk
 
-        AddHandler myCallback.ParentForm.KeyDown, AddressOf myCallback.HandleKeyDown
+        AddHandler dlgState.ParentForm.KeyDown, AddressOf dlgState.HandleKeyDown
 
-        AddHandler myCallback.ParentForm.Shown, AddressOf myCallback.HandleShown
+        AddHandler dlgState.ParentForm.Shown, AddressOf dlgState.HandleShown
 
         AddHandler layout.MouseDown, dragHandler
         AddHandler btnTable.MouseDown, dragHandler
 
-        RundeEcken(myCallback.ParentForm, 10)
+        RundeEcken(dlgState.ParentForm, 10)
         ' ShowDialog blocks until the form closes. _result starts as "", so any close without OK
         ' returns "".
         Try
-            myCallback.ParentForm.ShowDialog()
+            dlgState.ParentForm.ShowDialog()
         Finally
-            myCallback.ParentForm.Dispose()
+            dlgState.ParentForm.Dispose()
         End Try
 
-        SHOW_DLGTEXT = myCallback._result
+        SHOW_DLGTEXT = dlgState._result
 
     End Function
 
@@ -464,7 +464,7 @@ Partial Public Class FRAMEWORK
                 ReleaseCapture()
                 ' ReleaseCapture first ends the control's mouse capture. The press is then resent
                 ' to the form as a non-client press, so Windows moves the borderless form.
-                SendMessage(ParentForm.Handle, WM_NCLBUTTONDOWN, 2, 0)
+                SendMessage(ParentForm.Handle, WM_NCLBUTTONDOWN, HTCAPTION, 0)
             End If
         End Sub
 

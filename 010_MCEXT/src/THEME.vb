@@ -262,20 +262,20 @@ Module THEME
         Dim fg = GetColor(theme, "CONTROL_FONT_COLOR")
         If fg <> Color.Empty Then chk.ForeColor = fg
     End Sub
-    Private Sub ApplyRadioButton(chk As RadioButton, theme As Dictionary(Of String, String))
+    Private Sub ApplyRadioButton(radioButton As RadioButton, theme As Dictionary(Of String, String))
         Dim fg = GetColor(theme, "CONTROL_FONT_COLOR")
-        If fg <> Color.Empty Then chk.ForeColor = fg
+        If fg <> Color.Empty Then radioButton.ForeColor = fg
     End Sub
 #End Region
 
 #Region "4.Label - ListBox"
-    Private Sub ApplyLabel(chk As Label, theme As Dictionary(Of String, String))
+    Private Sub ApplyLabel(label As Label, theme As Dictionary(Of String, String))
         Dim fg = GetColor(theme, "CONTROL_FONT_COLOR")
-        If fg <> Color.Empty Then chk.ForeColor = fg
+        If fg <> Color.Empty Then label.ForeColor = fg
         ' TITEL-Label Schriftgröße
-        If chk.Tag IsNot Nothing AndAlso chk.Tag.ToString().ToLower() = "titel" Then
-            Dim oldFont = chk.Font
-            chk.Font = New Font(oldFont.FontFamily, oldFont.Size + 2, oldFont.Style)
+        If label.Tag IsNot Nothing AndAlso label.Tag.ToString().ToLower() = "titel" Then
+            Dim oldFont = label.Font
+            label.Font = New Font(oldFont.FontFamily, oldFont.Size + 2, oldFont.Style)
         End If
     End Sub
     Private Sub ApplyListBox(lb As ListBox, theme As Dictionary(Of String, String))
