@@ -45,13 +45,13 @@ Namespace Services
                 Return CreateResult(source, ".json", "JSON-Datei")
             End If
 
+            Dim unfencedCode = DetectUnfencedCode(source)
             If LooksLikeMarkdown(source) AndAlso
-               (DetectUnfencedCode(source) Is Nothing OrElse
+               (unfencedCode Is Nothing OrElse
                 LooksLikeMarkdown(Regex.Replace(source, "(?m)^#.*$", String.Empty))) Then
                 Return CreateResult(source, ".md", "Markdown-Datei")
             End If
 
-            Dim unfencedCode = DetectUnfencedCode(source)
             If unfencedCode IsNot Nothing Then
                 Return unfencedCode
             End If
