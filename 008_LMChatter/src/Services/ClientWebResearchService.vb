@@ -307,9 +307,15 @@ Public NotInheritable Class ClientWebResearchService
                 Do
                 ' Automatic redirects are off, so every hop, including the first, is checked here
                 ' before any request goes to it.
-                Await EnsurePublicWebAddressAsync(current).ConfigureAwait(False)
+                Dim checkedAddresses = Await EnsurePublicWebAddressAsync(current).ConfigureAwait(False)
+                ' Plain HTTP goes to the address just checked, with the name in the Host header, so
+                ' no second lookup can lead elsewhere. HTTPS keeps the name, which its certificate
+                ' must match.
+                Dim target = If(current.Scheme.Equals(Uri.UriSchemeHttp, StringComparison.OrdinalIgnoreCase), New UriBuilder(current) With {.Host = checkedAddresses(0).ToString()}.Uri, current)
 
-                Using response = Await client.GetAsync(current, Net.Http.HttpCompletionOption.ResponseContentRead, cancellationToken).ConfigureAwait(False)
+                Using request As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Get, target)
+                request.Headers.Host = current.Authority
+                Using response = Await client.SendAsync(request, Net.Http.HttpCompletionOption.ResponseContentRead, cancellationToken).ConfigureAwait(False)
                     Dim statusCode = CInt(response.StatusCode)
                     If statusCode >= 300 AndAlso statusCode < 400 AndAlso response.Headers.Location IsNot Nothing Then
                         ' At most five redirects are followed. The sixth one throws, and the
@@ -336,7 +342,7 @@ Public NotInheritable Class ClientWebResearchService
                     ' bytes against the same 2 MiB limit.
                     If Encoding.UTF8.GetByteCount(html) > MaximumPageBytes Then Throw New InvalidOperationException("Webseite ist groesser als das Abruflimit.")
 
-                    Dim finalUri = If(response.RequestMessage Is Nothing OrElse response.RequestMessage.RequestUri Is Nothing, current, response.RequestMessage.RequestUri)
+                    Dim finalUri = If(response.RequestMessage Is Nothing OrElse response.RequestMessage.RequestUri Is Nothing OrElse target IsNot current, current, response.RequestMessage.RequestUri)
                     ' The address the response came from is checked again, so a page is only
                     ' returned if that host also resolves to public addresses.
                     Await EnsurePublicWebAddressAsync(finalUri).ConfigureAwait(False)
@@ -348,12 +354,13 @@ Public NotInheritable Class ClientWebResearchService
                         .Html = html
                     }
                 End Using
+                End Using
                 Loop
             End Using
         End Using
     End Function
 
-    Private Shared Async Function EnsurePublicWebAddressAsync(url As Uri) As Task
+    Private Shared Async Function EnsurePublicWebAddressAsync(url As Uri) As Task(Of Net.IPAddress())
         If url Is Nothing OrElse Not IsHttpUri(url) Then Throw New InvalidOperationException("Nur HTTP- und HTTPS-Webadressen sind erlaubt.")
 
         Dim host = url.Host
@@ -370,6 +377,7 @@ Public NotInheritable Class ClientWebResearchService
         If addresses.Length = 0 OrElse addresses.Any(AddressOf IsPrivateAddress) Then
             Throw New InvalidOperationException("Lokale, private und Link-Local-Adressen sind fuer die Webrecherche gesperrt.")
         End If
+        Return addresses
     End Function
 
 End Class
