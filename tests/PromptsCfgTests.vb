@@ -116,6 +116,22 @@ Public Class PromptsCfgTests
     End Sub
 
     <Fact>
+    Public Sub PresetsShownInTheOtherBoxesAreSavedAfterSwitchingLevelOrLanguage()
+        Dim file As String = PromptFile("[HOTKEY_ID_KORR]", "ROLE=alt", "[HOTKEY_ID_VERB]", "TEMP0.0D=konservativ", "TEMP0.7D=kreativ")
+        Dim form As AIPROMPTSCFGFRM = Start(file)
+        Click(form, "Button1")
+        form.Controls("ComboKreativ").Text = "Kreativ"
+        Dim correction As String = form.Controls("TextSTDKorr").Text
+        Click(form, "Button2")
+        form.Controls("ComboLang").Text = "Sprache 2"
+        Dim improvement As String = form.Controls("TextVerb").Text
+        form.Close()
+        Assert.StartsWith("Du bist ein Textkorrekturassistent. Korrigiere ausschließlich", correction)
+        Assert.Equal(correction, ReadIni(file, "HOTKEY_ID_KORR", "ROLE"))
+        Assert.Equal(improvement, ReadIni(file, "HOTKEY_ID_VERB", "TEMP0.7D"))
+    End Sub
+
+    <Fact>
     Public Sub WindowBoundsAreKeptInTheRegistryBetweenStarts()
         Dim file As String = PromptFile("[HOTKEY_ID_KORR]", "ROLE=x")
         Dim first As AIPROMPTSCFGFRM = Start(file)

@@ -189,10 +189,10 @@ Public Class AIPROMPTSCFGFRM
                         Case Else
                             AKTKRBLOCK = "TEMP0.0D"
                     End Select
+                    ' An edit of TextVerb not yet written by a LostFocus save is dropped here. Changed
+                    ' stays as it is, so what the other two boxes show is still written on the next
+                    ' save.
                     TextVerb.Text = ReadVBlock(AKTKRBLOCK)
-                    ' Any edit not yet written by a LostFocus save is dropped here, for all three
-                    ' boxes.
-                    Changed = False
             End Select
         Catch ex As Exception
 
@@ -354,9 +354,8 @@ Public Class AIPROMPTSCFGFRM
                     Case "SPRACHE 2"
                         TextLang.Text = ReadIni(CFGFile, "HOTKEY_ID_LANG", "HOTKEY_ID_LANG2", "")
                 End Select
-                ' Like the creativity combo, switching language reloads from the file and drops
-                ' unsaved edits.
-                Changed = False
+                ' Like the creativity combo, switching language reloads TextLang from the file and
+                ' drops its unsaved edit, while Changed keeps the other boxes' text for the next save.
         End Select
     End Sub
 
