@@ -154,7 +154,7 @@ Public NotInheritable Class PatientExpressionResolver
             ' The whole table is read on every call. A missing database or driver throws
             ' instead of returning PatientNotFound.
             Dim patients As List(Of PatientRecord) = ReadPatients()
-            Dim caseNumbers As List(Of String) = ExtractCaseNumberValues(subject)
+            Dim caseNumbers As List(Of String) = ExtractCaseNumberValues(subject, New HashSet(Of String)(patients.[Select](Function(patient) NormalizeIdentifier(patient.CaseNumber))))
             _patientFallNrWasInSubject = caseNumbers.Count > 0
             Dim hasPatientWord As Boolean = ContainsAnyPhrase(subject, Me.PatientWords)
             Dim nameMatches As New List(Of PatientRecord)()
@@ -276,7 +276,7 @@ Public NotInheritable Class PatientExpressionResolver
         Return normalized
     End Function
 
-    Private Function ExtractCaseNumberValues(normalizedSubject As String) As List(Of String)
+    Private Function ExtractCaseNumberValues(normalizedSubject As String, knownCaseNumbers As HashSet(Of String)) As List(Of String)
         Dim values As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         If Me.CaseNumberWords Is Nothing Then Return values.ToList()
 
@@ -292,11 +292,18 @@ Public NotInheritable Class PatientExpressionResolver
 
         For Each word As String In words
             ' Example: the word "patient nr" becomes "patient\s+nr". The subject "verlauf
-            ' patient nr 4711 meier anna" then yields "4711". Whatever single token follows
-            ' the word is taken, letters included.
-            Dim pattern As String = "(?:^| )" & Regex.Escape(word).Replace("\ ", "\s+") & "\s+(?<number>[\p{L}\p{N}][\p{L}\p{N}]*)(?=$| )"
+            ' patient nr 4711 meier anna" then yields "4711". Whatever token follows the word
+            ' is taken, letters included. A number written with hyphens, slashes or spaces
+            ' arrives as several tokens ("fall nr 2024 0815"); the following tokens that start
+            ' with a digit are joined to it as far as they give a known case number.
+            Dim pattern As String = "(?:^| )" & Regex.Escape(word).Replace("\ ", "\s+") & "\s+(?<number>[\p{L}\p{N}][\p{L}\p{N}]*(?: \p{N}[\p{L}\p{N}]*)*)(?=$| )"
             For Each match As Match In Regex.Matches(normalizedSubject, pattern, RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant)
-                Dim normalizedNumber As String = NormalizeIdentifier(match.Groups("number").Value)
+                Dim tokens As String() = match.Groups("number").Value.Split(" "c)
+                Dim tokenCount As Integer = tokens.Length
+                Do While tokenCount > 1 AndAlso Not knownCaseNumbers.Contains(String.Concat(tokens.Take(tokenCount)))
+                    tokenCount -= 1
+                Loop
+                Dim normalizedNumber As String = NormalizeIdentifier(String.Concat(tokens.Take(tokenCount)))
                 If normalizedNumber.Length > 0 Then
                     values.Add(normalizedNumber)
                 End If
