@@ -285,8 +285,15 @@ Public Class TranscriptMain
         ' The indicator is drawn before the waveform, so the waveform stays on top of it.
         DrawPromptModeIndicator(g, picWaveform.ClientRectangle, FreePromptMode)
 
+        ' The capture thread adds and removes samples under _audioWriteSync, so the drawing works
+        ' on a copy taken under the same lock.
+        Dim waveSamples As Single()
+        SyncLock _audioWriteSync
+            waveSamples = samples.ToArray()
+        End SyncLock
+
         ' A line needs at least two samples.
-        If samples.Count >= 2 Then
+        If waveSamples.Length >= 2 Then
             ' Breite und Höhe der PictureBox abrufen
             Dim boxWidth As Integer = picWaveform.Width
             Dim boxHeight As Integer = picWaveform.Height
@@ -303,10 +310,10 @@ Public Class TranscriptMain
                 For x As Integer = 0 To boxWidth - 1
 
                     ' Berechnen Sie den Sample-Index basierend auf der Breite
-                    Dim sampleIndex As Integer = CInt(samples.Count * x / boxWidth)
+                    Dim sampleIndex As Integer = CInt(waveSamples.Length * x / boxWidth)
 
                     ' Erhöhen Sie den Amplitudenwert
-                    Dim sampleValue As Single = Math.Max(-1.0F, Math.Min(1.0F, samples(sampleIndex) * visualizationGain))
+                    Dim sampleValue As Single = Math.Max(-1.0F, Math.Min(1.0F, waveSamples(sampleIndex) * visualizationGain))
 
                     ' Normalisieren Sie den Wert auf die Höhe der PictureBox
                     Dim y As Integer = CInt(((1.0F - sampleValue) * (boxHeight / 2)))
@@ -726,7 +733,9 @@ Public Class TranscriptMain
             Try
                 Me.Hide()
                 recorder.StopRecording()
-                samples.Clear()
+                SyncLock _audioWriteSync
+                    samples.Clear()
+                End SyncLock
                 Timer1.Stop()
                 ToggleRec = False
             Catch ex As Exception
@@ -796,7 +805,9 @@ Public Class TranscriptMain
             recorder.StartRecording()
 
             ' Vorhandene Wellenform aktualisieren
-            samples.Clear()
+            SyncLock _audioWriteSync
+                samples.Clear()
+            End SyncLock
             ' 50 ms gives about 20 waveform repaints per second.
             Timer1.Interval = 50 ' Timer-Intervall auf 50ms setzen
             Timer1.Start()
