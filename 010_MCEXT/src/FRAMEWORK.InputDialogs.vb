@@ -203,15 +203,20 @@ Partial Public Class FRAMEWORK
 
             ' === genau 1 Pflichtauswahl ==> Radiobutton-Verhalten
             If listMin = 1 AndAlso listMax = 1 Then
+                Dim switching As Boolean = False
                 AddHandler listBox.ItemCheck, Sub(s, e)
                                                   If e.NewValue = CheckState.Checked Then
+                                                      ' The unchecks below raise this handler too;
+                                                      ' switching lets them through.
+                                                      switching = True
                                                       For i As Integer = 0 To listBox.Items.Count - 1
                                                           If i <> e.Index Then listBox.SetItemChecked(i, False)
                                                       Next
-                                                  Else
-                                                      ' Unchecking the only checked item is turned back
-                                                      ' into Checked, so exactly one item stays selected
-                                                      ' once any is chosen.
+                                                      switching = False
+                                                  ElseIf Not switching Then
+                                                      ' The user unchecking the only checked item is
+                                                      ' turned back into Checked, so exactly one item
+                                                      ' stays selected once any is chosen.
                                                       e.NewValue = CheckState.Checked
                                                   End If
                                               End Sub

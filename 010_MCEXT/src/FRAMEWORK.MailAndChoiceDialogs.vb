@@ -111,6 +111,24 @@ Partial Public Class FRAMEWORK
                     Next
                 End If
 
+                ' System.Net.Mail's SmtpClient speaks only STARTTLS. Port 465 expects TLS from the
+                ' first byte, so that mail goes through MailKit's client.
+                If port = 465 Then
+                    Try
+                        Using implicitSslClient As New MailKit.Net.Smtp.SmtpClient()
+                            implicitSslClient.Timeout = 5000
+                            implicitSslClient.Connect(MailServer.Trim(), port, MailKit.Security.SecureSocketOptions.SslOnConnect)
+                            implicitSslClient.Authenticate(MailUser, MailPassword)
+                            implicitSslClient.Send(MimeKit.MimeMessage.CreateFromMailMessage(message))
+                            implicitSslClient.Disconnect(True)
+                        End Using
+                    Catch ex As Exception
+                        ' MailKit's failures get the texts that SmtpClient's get below.
+                        Return BuildFriendlySmtpError(New SmtpException(ex.Message, ex))
+                    End Try
+                    Return ""
+                End If
+
                 Using client As New SmtpClient(MailServer.Trim(), port)
                     client.DeliveryMethod = SmtpDeliveryMethod.Network
                     ' UseDefaultCredentials must be set before Credentials. Setting it afterwards
@@ -126,7 +144,7 @@ Partial Public Class FRAMEWORK
                     client.EnableSsl = (port = 465 OrElse port = 587)
 
                     ' The timeout of 5000 ms applies to the synchronous Send. SSL is switched on
-                    ' only for ports 465 and 587. Any other port connects without it.
+                    ' only for port 587 (465 was sent above). Any other port connects without it.
                     client.Send(message)
                 End Using
             End Using

@@ -540,6 +540,14 @@ Partial Public Class FRAMEWORK
 
                     Using stream = File.OpenRead(fullpath)
                         Using reader = New BinaryReader(stream)
+                            ' The PE header starts at the offset that the DOS header ("MZ") keeps at
+                            ' 0x3C. Any other file is read from its start.
+                            If reader.ReadUInt16() = &H5A4D Then
+                                reader.BaseStream.Seek(&H3C, SeekOrigin.Begin)
+                                reader.BaseStream.Seek(reader.ReadInt32(), SeekOrigin.Begin)
+                            Else
+                                reader.BaseStream.Seek(0, SeekOrigin.Begin)
+                            End If
                             Dim signature As Integer = reader.ReadInt32()
                             Dim machine = reader.ReadUInt16()
                             reader.BaseStream.Seek(2, SeekOrigin.Current)

@@ -411,10 +411,11 @@ Module THEME
         End Sub
 
         Protected Overrides Sub OnRenderToolStripBackground(e As ToolStripRenderEventArgs)
+            ' A missing menu key arrives as Color.Empty, whose alpha is 0. The professional
+            ' renderer then paints the background, here and for the menu items below.
+            If _bg = Color.Empty Then MyBase.OnRenderToolStripBackground(e) : Return
             ' Hintergrund anders setzen
             Using b As New SolidBrush(_bg)
-                ' A missing menu key arrives as Color.Empty, whose alpha is 0, so the brush or pen
-                ' paints nothing visible.
                 e.Graphics.FillRectangle(b, e.AffectedBounds)
             End Using
         End Sub
@@ -422,7 +423,9 @@ Module THEME
         Protected Overrides Sub OnRenderMenuItemBackground(e As ToolStripItemRenderEventArgs)
             ' Hintergrund anders setzen
             Dim bounds = New Rectangle(Point.Empty, e.Item.Size)
-            Using b As New SolidBrush(If(e.Item.Selected OrElse e.Item.Pressed, _selBg, _bg))
+            Dim fill = If(e.Item.Selected OrElse e.Item.Pressed, _selBg, _bg)
+            If fill = Color.Empty Then MyBase.OnRenderMenuItemBackground(e) : Return
+            Using b As New SolidBrush(fill)
                 e.Graphics.FillRectangle(b, bounds)
             End Using
         End Sub
