@@ -342,7 +342,9 @@ Public NotInheritable Class ClientWebResearchService
                     ' bytes against the same 2 MiB limit.
                     If Encoding.UTF8.GetByteCount(html) > MaximumPageBytes Then Throw New InvalidOperationException("Webseite ist groesser als das Abruflimit.")
 
-                    Dim finalUri = If(response.RequestMessage Is Nothing OrElse response.RequestMessage.RequestUri Is Nothing OrElse target IsNot current, current, response.RequestMessage.RequestUri)
+                    ' Redirects are off, so the response comes from the hop just requested; its name,
+                    ' not the address that plain HTTP was sent to, is the page's URL.
+                    Dim finalUri = current
                     ' The address the response came from is checked again, so a page is only
                     ' returned if that host also resolves to public addresses.
                     Await EnsurePublicWebAddressAsync(finalUri).ConfigureAwait(False)
